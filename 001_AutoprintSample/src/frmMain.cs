@@ -134,7 +134,7 @@ namespace Autoprint_Sample
             //Create COM Objects
             try
             {
-                BiAutoPrint = (BIAUTOPRINTLib.BiAutoPrint)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("9B30B844-99DB-4C36-8EDC-5EE26F16EF36")));
+                BiAutoPrint = new BIAUTOPRINTLib.BiAutoPrint();
             }
             catch
             {
@@ -1356,7 +1356,7 @@ namespace Autoprint_Sample
 
             try
             {
-                DirectorySecurity ds = Directory.GetAccessControl(szPath);
+                DirectorySecurity ds = StandIns.DirectoryAccess.GetAccessControl(szPath);
 
                 if (ds == null)
                     return false;
@@ -1394,7 +1394,7 @@ namespace Autoprint_Sample
                     Boolean hasWriteAccess2 = false;
                     Boolean hasWriteDeny2 = false;
 
-                    DirectorySecurity ds2 = Directory.GetAccessControl(szPath);
+                    DirectorySecurity ds2 = StandIns.DirectoryAccess.GetAccessControl(szPath);
 
                     if (ds2 == null)
                         return false;
