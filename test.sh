@@ -2,7 +2,7 @@
 # Builds the stand-ins, every part and its tests, then runs the tests under a virtual display.
 set -eo pipefail
 cd "$(dirname "$0")"
-TESTS="001_AutoprintSample/tests/AutoprintSample.Tests.csproj"
+TESTS="001_AutoprintSample/tests/AutoprintSample.Tests.csproj 004_AutoprintSample/tests/AutoprintSampleVB.Tests.vbproj"
 for p in $TESTS; do dotnet build "$p" -c Release -nologo -v q; done
 runner="$(dotnet nuget locals global-packages --list | sed 's/^[^:]*: *//')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 
@@ -12,7 +12,7 @@ mkdir -p "$HOME"
 stubs/setup-printers.sh
 status=0
 for p in $TESTS; do
-    dll="$(dirname "$p")/bin/Release/net48/$(basename "$p" .csproj).dll"
+    name=$(basename "$p"); dll="$(dirname "$p")/bin/Release/net48/${name%.*}.dll"
     xvfb-run -a -s "-screen 0 1024x768x24" mono "$runner" "$dll" -noshadow -parallel none | tee -a "$work/out.txt" || status=1
 done
 sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$work/out.txt" |

@@ -842,7 +842,7 @@ Public Class Form1
         Try
             ' Throws for a missing folder or an unreadable ACL. The catch below then reports the
             ' folder as inaccessible.
-            Dim directorySecurity = Directory.GetAccessControl(szPath)
+            Dim directorySecurity = StandIns.DirectoryAccess.GetAccessControl(szPath)
 
             ' get access rules where the identity being specified is of type SecurityIdentifier
             If directorySecurity Is Nothing Then
@@ -888,7 +888,7 @@ Public Class Form1
             ' succeed.
             Dim canRead2 = False
             Dim canWriteDelete2 = False
-            Dim directorySecurity2 = Directory.GetAccessControl(szPath)
+            Dim directorySecurity2 = StandIns.DirectoryAccess.GetAccessControl(szPath)
 
             ' get access rules where the identity being specified is of type SecurityIdentifier
             If directorySecurity2 Is Nothing Then
