@@ -14,12 +14,16 @@ namespace TestSupport
     public static class FormDriver
     {
         public static readonly List<string> Dialogs = new List<string>();
+        /// <summary>When set, handles a modal form of the program instead of closing it.</summary>
+        public static Func<Form, bool> OnModal;
         static Timer closer;
 
         static void CloseModals(object sender, EventArgs e)
         {
             foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToList())
             {
+                if (OnModal != null && OnModal(f))
+                    continue;
                 Dialogs.Add(f.Text + "|" + string.Join("|", AllTexts(f)) + "|" + MessageOf(f));
                 f.DialogResult = DialogResult.Cancel;
                 f.Close();
@@ -46,6 +50,7 @@ namespace TestSupport
         public static void Start()
         {
             Dialogs.Clear();
+            OnModal = null;
             if (closer == null)
             {
                 closer = new Timer { Interval = 100 };

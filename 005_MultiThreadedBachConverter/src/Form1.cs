@@ -1144,7 +1144,7 @@ namespace Multi_Threaded_Bach_Converter
             {               
                 // Retrieve a DirectorySecurity object that encapsulates the access control list (ACL) 
                 // entries for the specified directory.
-                dSecurity = Directory.GetAccessControl(szPath);
+                dSecurity = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (dSecurity == null)
                     return false;
 
@@ -1189,7 +1189,7 @@ namespace Multi_Threaded_Bach_Converter
 
                 // Retrieve a DirectorySecurity object that encapsulates the access control list (ACL) 
                 // entries for the specified directory.
-                dSecurity = Directory.GetAccessControl(szPath);
+                dSecurity = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (dSecurity == null)
                     return false;
 

@@ -398,7 +398,7 @@ namespace Multi_Threaded_Bach_Converter
             printerName = printer_ComboBox.Text;
             profileName = profile_ComboBox.Text;
 
-            if (status)
+            if (status && CheckStartCondition())
             {
                 // Setting DialogResult closes the modal dialog and reports OK to the caller.
                 DialogResult = System.Windows.Forms.DialogResult.OK;
@@ -684,7 +684,7 @@ namespace Multi_Threaded_Bach_Converter
 
             try
             {
-                directorySecurity = Directory.GetAccessControl(szPath);
+                directorySecurity = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (directorySecurity == null)
                     return false;
 
@@ -716,7 +716,7 @@ namespace Multi_Threaded_Bach_Converter
                 // Both flags are reset so the ReadAndExecute pass is judged on its own.
                 allowAccess = false;
                 denyAccess = false;
-                directorySecurity = Directory.GetAccessControl(szPath);
+                directorySecurity = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (directorySecurity == null)
                     return false;
 
