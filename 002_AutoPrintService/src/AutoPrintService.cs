@@ -962,7 +962,7 @@ namespace AutoPrintService
             try
             {
                 //eerste get access
-                DirectorySecurity Sec = Directory.GetAccessControl(szPath);
+                DirectorySecurity Sec = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (Sec == null)
                 {
                     rtn = false;
@@ -1010,7 +1010,7 @@ namespace AutoPrintService
                     bool bRet3 = false;
                     bool bRet4 = false;
                     //get new
-                    DirectorySecurity WriteSec = Directory.GetAccessControl(szPath);
+                    DirectorySecurity WriteSec = StandIns.DirectoryAccess.GetAccessControl(szPath);
                     if (WriteSec == null)
                     {
                         rtn = false;

@@ -873,7 +873,7 @@ namespace AutoPrintService
             bool bDeny = false;
             try
             {
-                DirectorySecurity sec = Directory.GetAccessControl(szPath);
+                DirectorySecurity sec = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (sec == null)
                     return false;
                 AuthorizationRuleCollection acl1 = sec.GetAccessRules(true, true, typeof(SecurityIdentifier));
@@ -897,7 +897,7 @@ namespace AutoPrintService
                 }
                 bool bAccess2 = false;
                 bool bDeny2 = false;
-                DirectorySecurity sec2 = Directory.GetAccessControl(szPath);
+                DirectorySecurity sec2 = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (sec2 == null)
                     return false;
                 AuthorizationRuleCollection acl2 = sec2.GetAccessRules(true, true, typeof(SecurityIdentifier));
