@@ -2,7 +2,7 @@
 # Builds the stand-ins, every part and its tests, then runs the tests under a virtual display.
 set -eo pipefail
 cd "$(dirname "$0")"
-TESTS="001_AutoprintSample/tests/AutoprintSample.Tests.csproj 004_AutoprintSample/tests/AutoprintSampleVB.Tests.vbproj 005_MultiThreadedBachConverter/tests/MultiThreadedBachConverter.Tests.csproj 002_AutoPrintService/tests/AutoPrintService.Tests.csproj 006_AutoPrintService/tests/AutoPrintMultiThreadedService.Tests.csproj"
+TESTS="001_AutoprintSample/tests/AutoprintSample.Tests.csproj 004_AutoprintSample/tests/AutoprintSampleVB.Tests.vbproj 005_MultiThreadedBachConverter/tests/MultiThreadedBachConverter.Tests.csproj 002_AutoPrintService/tests/AutoPrintService.Tests.csproj 006_AutoPrintService/tests/AutoPrintMultiThreadedService.Tests.csproj 003_BiPrintEmail/tests/BiPrintEmail.Tests.csproj"
 for p in $TESTS; do dotnet build "$p" -c Release -nologo -v q; done
 runner="$(dotnet nuget locals global-packages --list | sed 's/^[^:]*: *//')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 
