@@ -60,22 +60,23 @@ namespace AutoPrintService
 
                 short method = BIAP_SMETHOD_BATCH_ASYNC;
                 string filename = apOutput + @"\" + Path.GetFileNameWithoutExtension(path);
-                string resfile = filename + extension;
+                string resfile = "Output file: " + filename + extension;
                 if (fType == MULTI_SINGLE_PAGE_IMAGES && merge)
                 {
                     filename = apOutput + @"\Merged-documents";
-                    resfile = filename + extension;
+                    resfile = "Output file: " + filename + extension;
                 }
                 else if ((fType == SINGLE_MULTI_PAGE_IMAGE && merge) || (fType != MULTI_SINGLE_PAGE_IMAGES && fType != SINGLE_MULTI_PAGE_IMAGE))
                 {
                     method = BIAP_SMETHOD_SINGLE_ASYNC;
                     filename = apOutput;
-                    resfile = fType == SINGLE_MULTI_PAGE_IMAGE ? apOutput + @"\" + imageName + extension : path;
+                    // For another generation method the output name is not known: the input is logged.
+                    resfile = fType == SINGLE_MULTI_PAGE_IMAGE ? "Output file: " + apOutput + @"\" + imageName + extension : "Input file: " + path;
                 }
 
                 bool success = printer.BIAPStartPrintingEx(apPrinter, path, method, filename);
                 if (success)
-                    service.createLogFile("Printing was successful. Output file: " + resfile);
+                    service.createLogFile("Printing was successful. " + resfile);
                 else
                     service.createLogFile("Error printing: " + path + ": " + printer.BIAPLastError + ": " + printer.BIAPGetErrorString(printer.BIAPLastError));
                 printer.BIAPEndPrinting();

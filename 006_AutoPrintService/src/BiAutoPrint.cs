@@ -112,17 +112,18 @@ namespace AutoPrintService
 
             int mode = 6;
             string output = apOutput + "\\" + (method == 6 && merge ? "Merged-documents" : Path.GetFileNameWithoutExtension(apInput));
-            string result = output + extension;
+            string result = "Output file: " + output + extension;
             if ((method == 3 && merge) || (method != 3 && method != 6))
             {
+                // For another generation method the output name is not known: the input is logged.
                 mode = 1;
                 output = apOutput;
-                result = method == 3 ? apOutput + "\\" + imageName + extension : apInput;
+                result = method == 3 ? "Output file: " + apOutput + "\\" + imageName + extension : "Input file: " + apInput;
             }
 
             bool success = BIAPStartPrintingEx(apPrinter, apInput, mode, output);
             if (success)
-                service.createLogFile(apPrinter + ": Printing was successful. Output file: " + result);
+                service.createLogFile(apPrinter + ": Printing was successful. " + result);
             else
                 service.createLogFile(apPrinter + ": Error printing: " + apInput + ": " + BIAPGetLastError() + ": " + Marshal.PtrToStringUni(BIAPGetErrorStringW(BIAPGetLastError())));
             BIAPEndPrinting();
