@@ -84,13 +84,14 @@ static char *read_all(const char *path)
     return buf;
 }
 
-/* Calls fn for every section header (key NULL) and key; fn returns nonzero to stop, and so does
- * the walk, with that value. */
+/* Calls fn for every section header (key NULL) and key, under the lock; fn returns nonzero to
+ * stop, and so does the walk, with that value. */
 static int ini_walk(const char *path, int (*fn)(void *, const char *sect, const char *key, const char *val), void *ctx)
 {
+    pthread_mutex_lock(&lock);
     char *buf = read_all(path), sect[512] = "", *save = NULL;
-    if (!buf) return 0;
     int stop = 0;
+    if (!buf) { pthread_mutex_unlock(&lock); return 0; }
     for (char *line = strtok_r(buf, "\n", &save); line && !stop; line = strtok_r(NULL, "\n", &save)) {
         char *t = trim(line), *eq;
         if (*t == '[') {
@@ -104,6 +105,7 @@ static int ini_walk(const char *path, int (*fn)(void *, const char *sect, const 
         }
     }
     free(buf);
+    pthread_mutex_unlock(&lock);
     return stop;
 }
 
@@ -123,9 +125,7 @@ static int lookup_fn(void *c, const char *sect, const char *key, const char *val
 static int ini_get(const char *path, const char *sect, const char *key, const char *def, char *out, size_t size)
 {
     struct lookup l = { sect, key, out, size, 0 };
-    pthread_mutex_lock(&lock);
     ini_walk(path, lookup_fn, &l);
-    pthread_mutex_unlock(&lock);
     if (!l.found) snprintf(out, size, "%s", def ? def : "");
     return (int)strlen(out);
 }
@@ -352,9 +352,7 @@ static int list_profiles(const wch *printer, struct profiles *p)
     to_utf8(printer, name, sizeof name);
     if (!is_printer(name)) return 0;
     printer_file(name, path, sizeof path);
-    pthread_mutex_lock(&lock);
     ini_walk(path, profile_fn, p);
-    pthread_mutex_unlock(&lock);
     return 1;
 }
 
@@ -405,10 +403,7 @@ API BOOL ApplyProfile(const wch *printer, const wch *profile, void *h)
     profile_section(profile, sect, sizeof sect);
     if (!d || !is_printer(name)) return 0;
     printer_file(name, path, sizeof path);
-    pthread_mutex_lock(&lock);
-    int found = ini_walk(path, section_fn, sect);
-    pthread_mutex_unlock(&lock);
-    if (!found) return 0;
+    if (!ini_walk(path, section_fn, sect)) return 0;
     read_section(d, path, sect);
     return 1;
 }
