@@ -924,7 +924,7 @@ namespace Autoprint_Sample
                         // "D:\In\Auto-print C# Sample logfile.txt".
                         proc_Dir_TextBox.Text = input_Dir_TextBox.Text + "\\Processed";
                         failed_Dir_TextBox.Text = input_Dir_TextBox.Text + "\\Failed";
-                        log_File_TextBox.Text = input_Dir_TextBox.Text + "\\Auto-print C# Sample logfile.txt";
+                        log_File_TextBox.Text = Path.Combine(input_Dir_TextBox.Text, "Auto-print C# Sample logfile.txt");
                         try
                         {
                             // The sz fields get full paths here, while checkTextField stores the

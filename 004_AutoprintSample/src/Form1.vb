@@ -477,7 +477,7 @@ Public Class Form1
                     ' C:\In\Auto-print VB.NET Sample logfile.txt. The output folder is left alone.
                     proc_Dir_TextBox.Text = input_Dir_TextBox.Text & "\Processed"
                     failed_Dir_TextBox.Text = input_Dir_TextBox.Text & "\Failed"
-                    log_File_TextBox.Text = input_Dir_TextBox.Text + "\Auto-print VB.NET Sample logfile.txt"
+                    log_File_TextBox.Text = Path.Combine(input_Dir_TextBox.Text, "Auto-print VB.NET Sample logfile.txt")
                     Try
                         Dim directoryInput As DirectoryInfo = New DirectoryInfo(input_Dir_TextBox.Text)
                         szInputDir = directoryInput.FullName
