@@ -1675,7 +1675,7 @@ namespace Autoprint_Sample
             if (File.Exists(szLogFile))
             {
                 // Opens the log with the application associated with its extension.
-                System.Diagnostics.Process.Start(szLogFile);
+                StandIns.Shell.Start(szLogFile);
             }
             else
             {
@@ -1687,7 +1687,7 @@ namespace Autoprint_Sample
         {
             try
             {
-                System.Diagnostics.Process.Start( ONLINE_HELP );
+                StandIns.Shell.Start( ONLINE_HELP );
             }
             catch( Exception )
             {

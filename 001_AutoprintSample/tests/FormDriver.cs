@@ -104,5 +104,22 @@ namespace TestSupport
             Environment.SetEnvironmentVariable("BLACKICE_PRINTERS", dir);
             return dir;
         }
+
+        /// <summary>Puts a recording xdg-open first on PATH; returns the file that receives what it was asked to open.</summary>
+        public static string RecordingOpener()
+        {
+            string dir = NewFolder(), record = Path.Combine(dir, "opened.txt");
+            File.WriteAllText(Path.Combine(dir, "xdg-open"), "#!/bin/sh\nprintf '%s' \"$1\" > '" + record + ".tmp' && mv '" + record + ".tmp' '" + record + "'\n");
+            System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("chmod", "+x xdg-open") { WorkingDirectory = dir, UseShellExecute = false }).WaitForExit();
+            Environment.SetEnvironmentVariable("PATH", dir + ":" + Environment.GetEnvironmentVariable("PATH"));
+            return record;
+        }
+
+        /// <summary>What the recording xdg-open was asked to open.</summary>
+        public static string Opened(string record)
+        {
+            PumpUntil(() => File.Exists(record), 10);
+            return File.ReadAllText(record);
+        }
     }
 }

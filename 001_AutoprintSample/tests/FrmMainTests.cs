@@ -195,6 +195,29 @@ namespace AutoprintSample.Tests
         }
 
         [Fact]
+        public void ViewLogHandsTheLogFileToTheSystemsOpener()
+        {
+            string opened = FormDriver.RecordingOpener();
+            File.WriteAllText(log, "logged");
+            Open();
+            SetPaths();
+            Click("viewLog_Button_Click");
+            Assert.Equal(log, FormDriver.Opened(opened));
+            Assert.True(form.Visible);
+            Assert.Empty(FormDriver.Dialogs);
+        }
+
+        [Fact]
+        public void HelpHandsTheHelpPageToTheSystemsOpener()
+        {
+            string opened = FormDriver.RecordingOpener();
+            Open();
+            Click("help_pictureBox_Click");
+            Assert.Equal(frmMain.ONLINE_HELP, FormDriver.Opened(opened));
+            Assert.Empty(FormDriver.Dialogs);
+        }
+
+        [Fact]
         public void AboutShowsVersionAndCopyrightYear()
         {
             Open();

@@ -1233,7 +1233,7 @@ Public Class Form1
         Try
             ' szLogFile holds the last value set. Before a run it may still be unexpanded.
             If File.Exists(szLogFile) = True Then
-                Process.Start(szLogFile)
+                StandIns.Shell.Start(szLogFile)
             Else
                 MessageBox.Show("The log file could not be found!", "Auto-print VB.NET Sample", _
                       MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -1248,7 +1248,7 @@ Public Class Form1
 
     Private Sub help_pictureBox_Click(sender As Object, e As EventArgs) Handles help_pictureBox.Click
         Try
-            Process.Start("http://help.example/Help/Tools/Auto-print%20SDK/webhelp/Auto-print_VB_NET_Sample.htm")
+            StandIns.Shell.Start("http://help.example/Help/Tools/Auto-print%20SDK/webhelp/Auto-print_VB_NET_Sample.htm")
         Catch
             MessageBox.Show("Error opening web page.", "Auto-print VB.NET Sample", _
                     MessageBoxButtons.OK, MessageBoxIcon.Exclamation)

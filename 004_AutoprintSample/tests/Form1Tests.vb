@@ -177,6 +177,27 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub ViewLogHandsTheLogFileToTheSystemsOpener()
+        Dim record = RecordingOpener()
+        File.WriteAllText(log, "logged")
+        Open()
+        SetPaths()
+        Click("viewLog_Button_Click")
+        Assert.Equal(log, Opened(record))
+        Assert.True(form.Visible)
+        Assert.Empty(Dialogs)
+    End Sub
+
+    <Fact>
+    Public Sub HelpHandsTheHelpPageToTheSystemsOpener()
+        Dim record = RecordingOpener()
+        Open()
+        Click("help_pictureBox_Click")
+        Assert.Equal("http://help.example/Help/Tools/Auto-print%20SDK/webhelp/Auto-print_VB_NET_Sample.htm", Opened(record))
+        Assert.Empty(Dialogs)
+    End Sub
+
+    <Fact>
     Public Sub AboutShowsVersionAndCopyrightYear()
         Open()
         Click("menuItem4_Click")

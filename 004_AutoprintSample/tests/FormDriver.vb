@@ -1,4 +1,5 @@
 Imports System.Collections.Generic
+Imports System.Diagnostics
 Imports System.Linq
 Imports System.Reflection
 
@@ -74,5 +75,20 @@ Public Module FormDriver
         Next
         Environment.SetEnvironmentVariable("BLACKICE_PRINTERS", dir)
         Return dir
+    End Function
+
+    ''' <summary>Puts a recording xdg-open first on PATH; returns the file that receives what it was asked to open.</summary>
+    Public Function RecordingOpener() As String
+        Dim dir = NewFolder(), record = Path.Combine(dir, "opened.txt")
+        File.WriteAllText(Path.Combine(dir, "xdg-open"), "#!/bin/sh" & vbLf & "printf '%s' ""$1"" > '" & record & ".tmp' && mv '" & record & ".tmp' '" & record & "'" & vbLf)
+        Process.Start(New ProcessStartInfo("chmod", "+x xdg-open") With {.WorkingDirectory = dir, .UseShellExecute = False}).WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", dir & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Return record
+    End Function
+
+    ''' <summary>What the recording xdg-open was asked to open.</summary>
+    Public Function Opened(record As String) As String
+        PumpUntil(Function() File.Exists(record), 10)
+        Return File.ReadAllText(record)
     End Function
 End Module

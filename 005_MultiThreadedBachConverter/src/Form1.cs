@@ -1243,7 +1243,7 @@ namespace Multi_Threaded_Bach_Converter
             try
             {
                 System.Diagnostics.Process proc =
-                    System.Diagnostics.Process.Start(ONLINE_HELP);
+                    StandIns.Shell.Start(ONLINE_HELP);
             }
             catch (Exception)
             {

@@ -170,6 +170,16 @@ namespace MultiThreadedBachConverter.Tests
         }
 
         [Fact]
+        public void HelpHandsTheHelpPageToTheSystemsOpener()
+        {
+            string opened = FormDriver.RecordingOpener();
+            Open();
+            FormDriver.Call(form, "help_pictureBox_Click", null, EventArgs.Empty);
+            Assert.Equal(Form1.ONLINE_HELP, FormDriver.Opened(opened));
+            Assert.Empty(FormDriver.Dialogs);
+        }
+
+        [Fact]
         public void ClosingSavesTheRowsAndTheLogFileAndTheNextStartRestoresThem()
         {
             Open();
