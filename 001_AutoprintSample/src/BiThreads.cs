@@ -145,8 +145,8 @@ namespace Autoprint_Sample
             string resfile = string.Empty;
             foreach (string path in files)
             {
-                bool isHidden = (File.GetAttributes(path) & FileAttributes.Hidden) == FileAttributes.Hidden;
-                bool isSystem = (File.GetAttributes(path) & FileAttributes.System) == FileAttributes.System;
+                bool isHidden = File.Exists(path) && (File.GetAttributes(path) & FileAttributes.Hidden) == FileAttributes.Hidden;
+                bool isSystem = File.Exists(path) && (File.GetAttributes(path) & FileAttributes.System) == FileAttributes.System;
                 // The log file is skipped in case it lives in the input folder, together with
                 // hidden and system files.
                 if (path != thLog && !isHidden && !isSystem)
@@ -163,7 +163,7 @@ namespace Autoprint_Sample
                         string filename = thOutput + @"\" + System.IO.Path.GetFileNameWithoutExtension(path);
 
                         // This returns -1 if the settings cannot be read. That value matches
-                        // neither constant, so the file is printed by the default branch.
+                        // neither constant, and the run ends before the file is printed.
                         int fType = GetFileGenMethod();
 
                         //Set method and output selection
@@ -213,6 +213,14 @@ namespace Autoprint_Sample
                             method = BIAP_SMETHOD_SINGLE_ASYNC;
                             filename = thOutput;
                             resfile = "";
+                        }
+
+                        // A settings reader that failed has already ended the run and uninitialized
+                        // the SDK.
+                        if (!thRunning)
+                        {
+                            frame.applyProfileName(true);
+                            return;
                         }
 
                         // The result of this call alone decides whether the file goes to the

@@ -622,6 +622,7 @@ namespace Autoprint_Sample
             }
             Application.EnableVisualStyles();
             Application.Run(new frmMain(args));
+            GC.KeepAlive(m);
         }
 
         private void menuItem4_Click( object sender, System.EventArgs e )
@@ -640,6 +641,7 @@ namespace Autoprint_Sample
                     MessageBox.Show("Error initializing BiAutoPrint32.ocx.\n" + szError, "Auto-print C# Sample");
                     inicializeOk = false;
                     this.Close();
+                    return;
                 }
             }
             catch
@@ -648,6 +650,7 @@ namespace Autoprint_Sample
                                 , "Auto-print C# Sample");
                 inicializeOk = false;
                 Close();
+                return;
             }  
 
             try
@@ -860,8 +863,6 @@ namespace Autoprint_Sample
             {
                 if (inicializeOk)
                 {
-                    BiAutoPrint.BIAPUnInitialize();
-
                     // The AppData folder is created so the INI file can be written inside it.
                     if (!Directory.Exists(Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) + "\\Auto-print SDK"))
                     {
@@ -890,6 +891,8 @@ namespace Autoprint_Sample
                             Application.DoEvents();
                         }
                     }
+
+                    BiAutoPrint.BIAPUnInitialize();
                 }
             }
             catch (Exception ex)
@@ -1155,7 +1158,7 @@ namespace Autoprint_Sample
                 // Invoke is synchronous, so the worker thread waits until the UI thread has
                 // appended the line. This is why FormClosing pumps messages while it waits for the
                 // worker.
-                result_RichTextBox.Invoke(new MethodInvoker(()=>createLogFile(log)));
+                return (bool)result_RichTextBox.Invoke(new Func<bool>(()=>createLogFile(log)));
             }
             else
             {
@@ -1319,18 +1322,18 @@ namespace Autoprint_Sample
         }
 
         /// <summary>
-        /// Works from the text box value rather than szLogFile, and records the created folder in
-        /// szLogDir.
+        /// Works from szLogFile, expanded from the text box by the start check, and records the
+        /// created folder in szLogDir.
         /// </summary>
         public bool createLogDirectory()
         {
-            if (!Directory.Exists(Path.GetDirectoryName(log_File_TextBox.Text)))
+            if (!Directory.Exists(Path.GetDirectoryName(szLogFile)))
             {
                 try
                 {
-                    DirectoryInfo INFdir = Directory.CreateDirectory(Path.GetDirectoryName(log_File_TextBox.Text));
+                    DirectoryInfo INFdir = Directory.CreateDirectory(Path.GetDirectoryName(szLogFile));
                     szLogDir = INFdir.FullName;
-                    createLogFile("Successfully created Log directory: " + Path.GetDirectoryName(log_File_TextBox.Text) + "\\");
+                    createLogFile("Successfully created Log directory: " + Path.GetDirectoryName(szLogFile) + "\\");
                     return true;
                 }
                 catch (Exception e)
@@ -1650,24 +1653,30 @@ namespace Autoprint_Sample
             // with fMode 0 and no output buffer, only returns the number of bytes to allocate.
             Int32 iInstanceBD = BiDevmode.LoadBlackIceDEVMODE(printerSettings.PrinterName);
 
-            //Get the size of DEVMODE
-            int sizeOfDevMode = DocumentProperties( this.Handle, IntPtr.Zero, printerSettings.PrinterName, IntPtr.Zero, (IntPtr)iInstanceBD, 0 ); 
-
-            //Allocate the DEVMODE buffer
-            IntPtr deviceMode = Marshal.AllocHGlobal( sizeOfDevMode );
-
-            //Invoke the preferences dialog - DM_OUT_BUFFER | DM_IN_PROMPT | DM_IN_BUFFER
-            if( DocumentProperties( this.Handle, IntPtr.Zero, printerSettings.PrinterName, deviceMode, (IntPtr)iInstanceBD, ( 2 | 12 ) ) == 1 )
+            IntPtr deviceMode = IntPtr.Zero;
+            try
             {
-                // With the prompt flag, a result of 1 means the user closed the dialog with OK.
-                // Only then is the edited DEVMODE saved; cancelling leaves the printer unchanged.
-                BiDevmode.SaveBlackIceDEVMODE(printerSettings.PrinterName, (Int32)deviceMode);
-            }
+                //Get the size of DEVMODE
+                int sizeOfDevMode = DocumentProperties( this.Handle, IntPtr.Zero, printerSettings.PrinterName, IntPtr.Zero, (IntPtr)iInstanceBD, 0 ); 
 
-            // The instance and the unmanaged buffer are freed whether or not the dialog was
-            // confirmed.
-            BiDevmode.ReleaseBlackIceDEVMODE(iInstanceBD);                        
-            Marshal.FreeHGlobal(deviceMode);
+                //Allocate the DEVMODE buffer
+                deviceMode = Marshal.AllocHGlobal( sizeOfDevMode );
+
+                //Invoke the preferences dialog - DM_OUT_BUFFER | DM_IN_PROMPT | DM_IN_BUFFER
+                if( DocumentProperties( this.Handle, IntPtr.Zero, printerSettings.PrinterName, deviceMode, (IntPtr)iInstanceBD, ( 2 | 12 ) ) == 1 )
+                {
+                    // With the prompt flag, a result of 1 means the user closed the dialog with OK.
+                    // Only then is the edited DEVMODE saved; cancelling leaves the printer unchanged.
+                    BiDevmode.SaveBlackIceDEVMODE(printerSettings.PrinterName, (Int32)deviceMode);
+                }
+            }
+            finally
+            {
+                // The instance and the unmanaged buffer are freed whether or not the dialog was
+                // confirmed, and when a call above throws.
+                BiDevmode.ReleaseBlackIceDEVMODE(iInstanceBD);                        
+                Marshal.FreeHGlobal(deviceMode);
+            }
         }
 
         private void viewLog_Button_Click(object sender, EventArgs e)

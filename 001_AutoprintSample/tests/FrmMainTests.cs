@@ -134,6 +134,30 @@ namespace AutoprintSample.Tests
         }
 
         [Fact]
+        public void AFileRemovedBeforeTheWorkerReachesItIsLoggedAndTheRunGoesOn()
+        {
+            Input("a.doc", "b.doc");
+            Open();
+            SetPaths();
+            // While the worker logs the start of the first file, the other one is taken away.
+            string removed = null;
+            form.result_RichTextBox.TextChanged += (s, e) =>
+            {
+                if (removed == null && Log.Contains("Printing was started, "))
+                {
+                    removed = Directory.GetFiles(input).First(f => !Log.Contains(f));
+                    File.Delete(removed);
+                }
+            };
+            RunToEnd();
+
+            Assert.Contains("Error printing: " + removed + " not found.", Log);
+            Assert.Contains("Finished printing", Log);
+            Assert.Equal("1", form.converted_Count_Label.Text);
+            Assert.True(Ctl<Button>("start_Button").Enabled);
+        }
+
+        [Fact]
         public void StopEndsTheRunAfterTheFileInHand()
         {
             Input("a.doc", "b.doc", "c.doc");
