@@ -145,8 +145,8 @@ Class BiThreads
 
         For Each fileName As String In fileEntries
 
-            Dim isHidden As Boolean = (File.GetAttributes(fileName) And FileAttributes.Hidden) = FileAttributes.Hidden
-            Dim isSystem As Boolean = (File.GetAttributes(fileName) And FileAttributes.System) = FileAttributes.System
+            Dim isHidden As Boolean = File.Exists(fileName) AndAlso (File.GetAttributes(fileName) And FileAttributes.Hidden) = FileAttributes.Hidden
+            Dim isSystem As Boolean = File.Exists(fileName) AndAlso (File.GetAttributes(fileName) And FileAttributes.System) = FileAttributes.System
 
             ' The log file is skipped only when thLog matches the listed path exactly as a string.
             If fileName <> thLog AndAlso Not isHidden AndAlso Not isSystem Then
@@ -188,6 +188,12 @@ Class BiThreads
                         output_file_type = 1
                         output_file_name = thOutput
                         target_out_file = String.Empty
+                    End If
+                    ' A settings reader that failed has already ended the run and uninitialized
+                    ' the SDK.
+                    If Not thRunning Then
+                        frame.applyProfileName(True)
+                        Return
                     End If
                     If BiAutoPrintThread.BIAPStartPrintingEx(thPrinter, fileName, output_file_type, output_file_name) Then
                         printing_result = True

@@ -461,6 +461,7 @@ Public Class Form1
         myForm.m_CommandLine = CmdArgs
         ' The form runs modally on this thread, and Main returns when it closes.
         myForm.ShowDialog()
+        GC.KeepAlive(Mutvar)
 
     End Sub
 
@@ -670,9 +671,9 @@ Public Class Form1
 
 
         ' Called from the worker thread too, so the call is marshalled to the UI thread. Invoke
-        ' waits until it finishes. On that path the inner result is dropped and True is returned.
+        ' waits until it finishes and hands back the inner result.
         If result_RichTextBox.InvokeRequired Then
-            result_RichTextBox.Invoke(New createLogFileInvoker(AddressOf createLogFile), New Object() {log})
+            Return result_RichTextBox.Invoke(New createLogFileInvoker(AddressOf createLogFile), New Object() {log})
         Else
 
             result_RichTextBox.AppendText(dttm + log)
@@ -814,12 +815,12 @@ Public Class Form1
     End Function
 
     Public Function createLogDirectory() As Boolean
-        If Not System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(log_File_TextBox.Text)) Then
+        If Not System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(szLogFile)) Then
             Try
 
-                Dim directoryLog As DirectoryInfo = Directory.CreateDirectory(System.IO.Path.GetDirectoryName(log_File_TextBox.Text))
+                Dim directoryLog As DirectoryInfo = Directory.CreateDirectory(System.IO.Path.GetDirectoryName(szLogFile))
                 szLogDir = directoryLog.FullName
-                createLogFile("Successfully created Log directory: " & Path.GetDirectoryName(log_File_TextBox.Text) & "\")
+                createLogFile("Successfully created Log directory: " & Path.GetDirectoryName(szLogFile) & "\")
                 Return True
             Catch objException As Exception
                 MessageBox.Show("Created Converted Log directory exception: " + objException.Message, "Auto-print VB.NET Sample")
@@ -1102,9 +1103,6 @@ Public Class Form1
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Try
             If inicializeOk = True Then
-                ' Pairs the BIAPInitialize call in Load. It runs only when that call succeeded.
-                BiAutoPrint.BIAPUnInitialize()
-
                 ' The folder is created first so the ini file can be written in it.
                 If Not System.IO.Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Auto-print SDK") Then
                     IO.Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Auto-print SDK")
@@ -1164,6 +1162,9 @@ Public Class Form1
                         Application.DoEvents()
                     End While
                 End If
+                ' Pairs the BIAPInitialize call in Load. It runs only when that call succeeded,
+                ' and after the worker has ended.
+                BiAutoPrint.BIAPUnInitialize()
             End If
         Catch objException As Exception
             MessageBox.Show("Error: Form Closing: " + objException.Message, "Auto-print VB.NET Sample", _
@@ -1214,18 +1215,22 @@ Public Class Form1
         Dim PrinterProfileHandle As Integer
         PrinterProfileHandle = BiDevmode.LoadBlackIceDEVMODE(objPrinterSettings.PrinterName)
 
-        ' Allocate memory for a DEVMODE structure
-        Dim hDevMode As IntPtr = Marshal.AllocHGlobal(DocumentPropertiesW(Me.Handle, IntPtr.Zero, objPrinterSettings.PrinterName, IntPtr.Zero, CType(PrinterProfileHandle, IntPtr), 0))
+        Dim hDevMode As IntPtr = IntPtr.Zero
+        Try
+            ' Allocate memory for a DEVMODE structure
+            hDevMode = Marshal.AllocHGlobal(DocumentPropertiesW(Me.Handle, IntPtr.Zero, objPrinterSettings.PrinterName, IntPtr.Zero, CType(PrinterProfileHandle, IntPtr), 0))
 
-        ' Show the printer properties dialog and save the modified DEVMODE.
-        If DocumentPropertiesW(Me.Handle, IntPtr.Zero, objPrinterSettings.PrinterName, hDevMode, CType(PrinterProfileHandle, IntPtr), 14) = 1 Then
-            ' Only a result of 1 stores the edited DEVMODE. Any other result leaves the saved
-            ' settings as they were.
-            BiDevmode.SaveBlackIceDEVMODE(objPrinterSettings.PrinterName, CInt(hDevMode))
-        End If
-        ' Free the allocated DEVMODE.
-        Marshal.FreeHGlobal(hDevMode)
-        BiDevmode.ReleaseBlackIceDEVMODE(PrinterProfileHandle)
+            ' Show the printer properties dialog and save the modified DEVMODE.
+            If DocumentPropertiesW(Me.Handle, IntPtr.Zero, objPrinterSettings.PrinterName, hDevMode, CType(PrinterProfileHandle, IntPtr), 14) = 1 Then
+                ' Only a result of 1 stores the edited DEVMODE. Any other result leaves the saved
+                ' settings as they were.
+                BiDevmode.SaveBlackIceDEVMODE(objPrinterSettings.PrinterName, CInt(hDevMode))
+            End If
+        Finally
+            ' Free the allocated DEVMODE, also when a call above throws.
+            Marshal.FreeHGlobal(hDevMode)
+            BiDevmode.ReleaseBlackIceDEVMODE(PrinterProfileHandle)
+        End Try
     End Sub
 
 

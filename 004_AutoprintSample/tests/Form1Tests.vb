@@ -124,6 +124,29 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub AFileRemovedBeforeTheWorkerReachesItIsLoggedAndTheRunGoesOn()
+        Drop("a.doc", "b.doc")
+        Open()
+        SetPaths()
+        ' While the worker logs the start of the first file, the other one is taken away.
+        Dim removed As String = Nothing
+        AddHandler form.result_RichTextBox.TextChanged,
+            Sub()
+                Dim shown = form.result_RichTextBox.Text
+                If removed Is Nothing AndAlso shown.Contains("Printing was started, ") Then
+                    removed = Directory.GetFiles(input).First(Function(f) Not shown.Contains(f))
+                    File.Delete(removed)
+                End If
+            End Sub
+        RunToEnd()
+
+        Assert.Contains("Error printing: " & removed & " not found.", form.result_RichTextBox.Text)
+        Assert.Contains("Finished printing", form.result_RichTextBox.Text)
+        Assert.Equal("1", form.converted_Count_Label.Text)
+        Assert.True(Ctl(Of Button)("start_Button").Enabled)
+    End Sub
+
+    <Fact>
     Public Sub StopEndsTheRunAfterTheFileInHand()
         Drop("a.doc", "b.doc", "c.doc")
         Open()
