@@ -221,8 +221,8 @@ namespace Multi_Threaded_Bach_Converter
             {
                 // Hidden and system files are skipped. The log file is also skipped when it sits
                 // in the input folder, so it is never printed or moved.
-                bool isHidden = (File.GetAttributes(sFile) & FileAttributes.Hidden) == FileAttributes.Hidden;
-                bool isSystemFile = (File.GetAttributes(sFile) & FileAttributes.System) == FileAttributes.System;
+                bool isHidden = File.Exists(sFile) && (File.GetAttributes(sFile) & FileAttributes.Hidden) == FileAttributes.Hidden;
+                bool isSystemFile = File.Exists(sFile) && (File.GetAttributes(sFile) & FileAttributes.System) == FileAttributes.System;
                 if (sFile != thLog && !isHidden&&!isSystemFile)
                 {
 
@@ -286,6 +286,13 @@ namespace Multi_Threaded_Bach_Converter
                             nOutputMode = 1;
                             szOutput = thConv;
                             output = string.Empty;
+                        }
+
+                        // A settings reader that failed has already restored the profile, stopped
+                        // the run and uninitialized the library.
+                        if (this.thStatus.Equals("Stopped"))
+                        {
+                            return;
                         }
 
                         //Call to print the file

@@ -107,6 +107,7 @@ namespace Multi_Threaded_Bach_Converter
                     // Clearing inicializeOk makes Form1_FormClosing skip saving.
                     inicializeOk = false;
                     this.Close();
+                    return;
                 }
             }
             catch
@@ -114,6 +115,7 @@ namespace Multi_Threaded_Bach_Converter
                 MessageBox.Show("The sample cannot find the BiAutoPrint32.dll. Please make sure that the file name is BiAutoPrint64.dll and it’s located in the sample executable file’s directory.", "Multi-Threaded Converter C# Sample", MessageBoxButtons.OK, MessageBoxIcon.Error);
                 inicializeOk = false;
                 this.Close();
+                return;
             }
             
             try
@@ -528,6 +530,7 @@ namespace Multi_Threaded_Bach_Converter
                                 break;
                         }
                     }
+                    settingsForm.Dispose();
                 }
 
             }
@@ -620,6 +623,7 @@ namespace Multi_Threaded_Bach_Converter
             catch (Exception ex)
             {
                 MessageBox.Show("Log file exception: " + ex.Message, "Multi-Threaded Converter C# Sample", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                return false;
             }
 
             try

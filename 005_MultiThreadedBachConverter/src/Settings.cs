@@ -153,7 +153,7 @@ namespace Multi_Threaded_Bach_Converter
             try
             {
                 // Must run before the IsBlackIcePrinter and IsSupportedPrinter calls below.
-                // BIAPUnInitialize in closeButton_Click is its pair.
+                // BIAPUnInitialize in closeButton_Click and saveButton_Click is its pair.
                 BIAPInitialize();
                 
                 pDevMode = LoadBlackIceDEVMODE(printerName);
@@ -186,11 +186,11 @@ namespace Multi_Threaded_Bach_Converter
                     printer_ComboBox.SelectedIndex = 0;
                 }
 
-                // FindString matches the first item that starts with profileName, ignoring case,
+                // FindStringExact matches the first item equal to profileName, ignoring case,
                 // and returns -1 when nothing matches.
-                if (profile_ComboBox.FindString(profileName) > -1)
+                if (profile_ComboBox.FindStringExact(profileName) > -1)
                 {
-                    profile_ComboBox.SelectedIndex = profile_ComboBox.FindString(profileName);
+                    profile_ComboBox.SelectedIndex = profile_ComboBox.FindStringExact(profileName);
                 }
                 else if (profile_ComboBox.Items.Count > 0)
                 {
@@ -219,6 +219,7 @@ namespace Multi_Threaded_Bach_Converter
                 // Updated first, because LoadBlackIceDEVMODE, setProfileList and
                 // SaveBlackIceDEVMODE all use printerName.
                 printerName = printer_ComboBox.Text;
+                ReleaseBlackIceDEVMODE(pDevMode);
                 pDevMode = LoadBlackIceDEVMODE(printerName);
                 if (IsSupportedPrinter(printerName))
                 {
@@ -400,7 +401,10 @@ namespace Multi_Threaded_Bach_Converter
 
             if (status && CheckStartCondition())
             {
-                // Setting DialogResult closes the modal dialog and reports OK to the caller.
+                // Setting DialogResult closes the modal dialog and reports OK to the caller. The
+                // library and pDevMode are released as in closeButton_Click.
+                BIAPUnInitialize();
+                ReleaseBlackIceDEVMODE(pDevMode);
                 DialogResult = System.Windows.Forms.DialogResult.OK;
             }
         }
@@ -655,7 +659,7 @@ namespace Multi_Threaded_Bach_Converter
                         dirProcPath = workingProcDir.FullName;
                         DirectoryInfo workingFailedDir = new DirectoryInfo(failed_Dir_TextBox.Text);
                         dirFailedPath = workingFailedDir.FullName;
-                        saveButton.Enabled = true;
+                        saveButton.Enabled = isInputText && isOutputText && isProcText && isFailedText;
                     }
                     catch (System.Exception ex)
                     {
@@ -877,6 +881,7 @@ namespace Multi_Threaded_Bach_Converter
 
             // Freed on both paths. Memory from AllocHGlobal needs FreeHGlobal.
             Marshal.FreeHGlobal(pDevMode);
+            ReleaseBlackIceDEVMODE(hBlackIceDevmode);
         }
 
         /// <summary>

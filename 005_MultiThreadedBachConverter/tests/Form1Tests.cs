@@ -155,6 +155,29 @@ namespace MultiThreadedBachConverter.Tests
         }
 
         [Fact]
+        public void AFileRemovedBeforeTheWorkerReachesItIsLoggedAndTheRowGoesOn()
+        {
+            Open();
+            string dir = Configure(0, "BlackIce_TIFF", "a.doc", "b.doc");
+            // While the row logs the start of the first file, the other one is taken away.
+            string removed = null;
+            FormDriver.Get<RichTextBox>(form, "logRichTextBox").TextChanged += (s, e) =>
+            {
+                if (removed == null && Log.Contains("Printing was started, "))
+                {
+                    removed = Directory.GetFiles(Path.Combine(dir, "In")).First(f => !Log.Contains(f));
+                    File.Delete(removed);
+                }
+            };
+            ClickCell(0, Status);
+            FormDriver.PumpUntil(() => Done(0));
+
+            Assert.Contains("Error printing: " + removed + " not found.", Log);
+            Assert.Contains("BlackIce_TIFF: Finished printing", Log);
+            Assert.Equal("1", Cell(0, ConvCount));
+        }
+
+        [Fact]
         public void ClickingARunningRowStopsItAfterTheFileInHand()
         {
             Open();
