@@ -768,11 +768,11 @@ namespace Autoprint_Sample
                 GetPrivateProfileString("AutoPrint", "Profile", "", szProfileBuffer, 259, m_szIniFile);
                 if (szProfileBuffer.Length > 0)
                 {
-                    // FindString matches the first item that starts with the text, ignoring case.
+                    // FindStringExact matches the first item equal to the text, ignoring case.
                     // When nothing matches, the first entry is used.
-                    if (profile_ComboBox.FindString(szProfileBuffer.ToString()) > -1)
+                    if (profile_ComboBox.FindStringExact(szProfileBuffer.ToString()) > -1)
                     {
-                        profile_ComboBox.SelectedIndex = profile_ComboBox.FindString(szProfileBuffer.ToString());
+                        profile_ComboBox.SelectedIndex = profile_ComboBox.FindStringExact(szProfileBuffer.ToString());
                     }
                     else
                     {

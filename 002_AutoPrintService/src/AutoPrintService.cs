@@ -153,7 +153,7 @@ namespace AutoPrintService
             catch (Exception eOS)
             {
                 // A failure to start the thread is only logged. OnStart still returns normally.
-                MakeLogEntry(String.Format("ERROR: " + eOS.Message), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "ERROR: " + eOS.Message), EventLogEntryType.Error);
             }
 
             base.OnStart(args);
@@ -284,13 +284,13 @@ namespace AutoPrintService
 
                         createLogFile("Started printing.");
 
-                        filePath.Clear();
-
                         // The pending paths move into filePath and the queue is cleared under one
-                        // lock. Files that arrive while this batch prints are queued for the next
-                        // batch and are not lost.
+                        // lock, the one OnChanged holds while it reads both lists. Files that
+                        // arrive while this batch prints are queued for the next batch and are
+                        // not lost.
                         lock (tempFileList)
                         {
+                            filePath.Clear();
                             filePath.AddRange(tempFileList);
                             tempFileList.Clear();
                         }
@@ -311,9 +311,14 @@ namespace AutoPrintService
                         // its own settings between batches.
                         if (loadProfile) { applyProfileName(false); }
 
-                        BiAPClass.runAutoPrint();
-
-                        if (loadProfile) { applyProfileName(true); }
+                        try
+                        {
+                            BiAPClass.runAutoPrint();
+                        }
+                        finally
+                        {
+                            if (loadProfile) { applyProfileName(true); }
+                        }
 
                         createLogFile("Auto-print Service C# Sample waiting...");
                     }
@@ -336,18 +341,16 @@ namespace AutoPrintService
 
                 lock (tempFileList)
                 {
-                    // A path is skipped only when it is both queued and in the batch being
+                    // A path is skipped when it is already queued or in the batch being
                     // printed. Only the membership test is done under the lock.
-                    add = (!ContainsLoop(tempFileList, e.FullPath) || (!ContainsLoop(filePath, e.FullPath)));
+                    add = (!ContainsLoop(tempFileList, e.FullPath) && (!ContainsLoop(filePath, e.FullPath)));
                 }
             
-                if (add)
+                // The lock is released before this wait, so a slow copy does not block the
+                // main loop from reading the queue. The path is queued only once the file can
+                // be opened for reading, and not when it is gone or is no file.
+                if (add && CheckFileHasCopied(e.FullPath))
                 {
-                    // The lock is released before this wait, so a slow copy does not block the
-                    // main loop from reading the queue. The path is queued only once the file can
-                    // be opened for reading.
-                    while (!CheckFileHasCopied(e.FullPath)) { }
-
                     lock (tempFileList)
                     {
                         tempFileList.Add(e.FullPath);
@@ -390,7 +393,7 @@ namespace AutoPrintService
             {
                 // When the log file cannot be written, the entry goes to the event log, so a bad
                 // log path never stops the service.
-                MakeLogEntry(String.Format("Error creating Log file: " + e.Message), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error creating Log file: " + e.Message), EventLogEntryType.Error);
             }
         }
 
@@ -418,12 +421,12 @@ namespace AutoPrintService
 
                 if (fName.Length < 1)
                 {
-                    MakeLogEntry(String.Format("Error reading Log file location from " + configFile + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error reading Log file location from " + configFile + ""), EventLogEntryType.Error);
                     return false;
                 }
                 else
                 {
-                    MakeLogEntry(String.Format("Log file: " + logFile + ""), EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Log file: " + logFile + ""), EventLogEntryType.Information);
 
                     //Check of map bestaat
                     var logDir = Path.GetDirectoryName(logFile);
@@ -433,7 +436,7 @@ namespace AutoPrintService
                         if (!createLogDirectory())
                         {
                             createLogFile("Error creating Log directory: " + logDir);
-                            MakeLogEntry(String.Format("Error creating Log directory: " + logDir + ""), EventLogEntryType.Error);
+                            MakeLogEntry(String.Format("{0}", "Error creating Log directory: " + logDir + ""), EventLogEntryType.Error);
                             return false;
                         }
                     }
@@ -441,7 +444,7 @@ namespace AutoPrintService
                     //Check of we er in mogen schrijven
                     if (!CheckAccesRules(logDir))
                     {
-                        MakeLogEntry(String.Format("Error writing Log directory: " + logDir + ""), EventLogEntryType.Error);
+                        MakeLogEntry(String.Format("{0}", "Error writing Log directory: " + logDir + ""), EventLogEntryType.Error);
                         createLogFile("Error writing Log directory: " + logDir);
                         return false;
                     }
@@ -451,7 +454,7 @@ namespace AutoPrintService
             {
                 // The log file path may be unusable at this point, so only the event log is
                 // written.
-                MakeLogEntry(String.Format("Error reading Log file from " + configFile + ""), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Log file from " + configFile + ""), EventLogEntryType.Error);
                 return false;
             }
 
@@ -496,7 +499,7 @@ namespace AutoPrintService
 
             if (printer.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading printer name from " + configFile + ""), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading printer name from " + configFile + ""), EventLogEntryType.Error);
                 createLogFile("Error reading printer name from " + configFile + "");
                 return false;
             }
@@ -515,12 +518,12 @@ namespace AutoPrintService
             {
                 if (BiAutoPrinter.BIAPIsBlackIcePrinter(printer))
                 {
-                    MakeLogEntry(String.Format("The configured Printer in the Auto Print Service C# Sample.ini \"" + printer + "\" cannot be used with Auto-print SDK Demo. For using the Auto-print SDK Demo, Black Ice Printer Driver version 14.16 or higher is required."), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "The configured Printer in the Auto Print Service C# Sample.ini \"" + printer + "\" cannot be used with Auto-print SDK Demo. For using the Auto-print SDK Demo, Black Ice Printer Driver version 14.16 or higher is required."), EventLogEntryType.Error);
                     createLogFile("The configured Printer in the Auto Print Service C# Sample.ini \"" + printer + "\" cannot be used with Auto-print SDK Demo. For using the Auto-print SDK Demo, Black Ice Printer Driver version 14.16 or higher is required.");
                 }
                 else
                 {
-                    MakeLogEntry(String.Format("The configured Printer in the Auto Print Service C# Sample.ini \"" + printer + "\" does not exist or is not a Black Ice Printer."), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "The configured Printer in the Auto Print Service C# Sample.ini \"" + printer + "\" does not exist or is not a Black Ice Printer."), EventLogEntryType.Error);
                     createLogFile("The configured Printer in the Auto Print Service C# Sample.ini \"" + printer + "\" does not exist or is not a Black Ice Printer.");
                 }
                 return false;
@@ -528,7 +531,7 @@ namespace AutoPrintService
             }
             else
             {
-                MakeLogEntry(String.Format("Using printer driver: " + printer + ""), EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Using printer driver: " + printer + ""), EventLogEntryType.Information);
                 createLogFile("Using printer driver: " + printer + "");
             }
 
@@ -539,7 +542,7 @@ namespace AutoPrintService
 
             if (monDir.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading Monitored Directory from " + configFile + ""), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Monitored Directory from " + configFile + ""), EventLogEntryType.Error);
                 createLogFile("Error reading Monitored Directory from " + configFile + "");
                 return false;
             }
@@ -550,7 +553,7 @@ namespace AutoPrintService
                 {
                     if (!createMonDirectory())
                     {
-                        MakeLogEntry(String.Format("Error: unable to start Auto-print Service C#, the configured Monitored Directory could not be created: " + monDir + ""), EventLogEntryType.Error);
+                        MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Service C#, the configured Monitored Directory could not be created: " + monDir + ""), EventLogEntryType.Error);
                         createLogFile("Error: unable to start Auto-print Service C#, the configured Monitored Directory could not be created: " + monDir + "");
                         return false;
                     }
@@ -559,12 +562,12 @@ namespace AutoPrintService
                 //Check of we er in mogen schrijven
                 if (!CheckAccesRules(monDir))
                 {
-                    MakeLogEntry(String.Format("Error: unable to start Auto-print Service C#, the configured Monitored Directory is not accessible: " + monDir + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Service C#, the configured Monitored Directory is not accessible: " + monDir + ""), EventLogEntryType.Error);
                     createLogFile("Error: unable to start Auto-print Service C#, the configured Monitored Directory could is not accessible: " + monDir + "");
                     return false;
                 }
 
-                MakeLogEntry(String.Format("Monitored Directory: " + monDir + ""), EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Monitored Directory: " + monDir + ""), EventLogEntryType.Information);
                 createLogFile("Monitored Directory: " + monDir + "");
             }
 
@@ -576,7 +579,7 @@ namespace AutoPrintService
 
             if (procDir.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading Processed Directory from " + configFile + ""), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Processed Directory from " + configFile + ""), EventLogEntryType.Error);
                 createLogFile("Error reading Processed Directory from " + configFile + "");
                 return false;
             }
@@ -586,7 +589,7 @@ namespace AutoPrintService
                 {
                     if (!createProcDirectory())
                     {
-                        MakeLogEntry(String.Format("Error: unable to start Auto-print Service C#, the configured Processed Directory could not be created: " + procDir + ""), EventLogEntryType.Error);
+                        MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Service C#, the configured Processed Directory could not be created: " + procDir + ""), EventLogEntryType.Error);
                         createLogFile("Error: unable to start Auto-print Service C#, the configured Processed Directory could not be created: " + procDir + "");
                         return false;
                     }
@@ -595,12 +598,12 @@ namespace AutoPrintService
                 //Check of we er in mogen schrijven
                 if (!CheckAccesRules(procDir))
                 {
-                    MakeLogEntry(String.Format("Error: unable to start Auto-print Service C#, the configured Processed Directory is not accessible:  " + procDir + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Service C#, the configured Processed Directory is not accessible:  " + procDir + ""), EventLogEntryType.Error);
                     createLogFile("Error: unable to start Auto-print Service C#, the configured Processed Directory is not accessible: " + procDir + "");
                     return false;
                 }
 
-                MakeLogEntry(String.Format("Processed Directory: " + procDir + ""), EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Processed Directory: " + procDir + ""), EventLogEntryType.Information);
                 createLogFile("Processed Directory: " + procDir + "");
             }
 
@@ -612,7 +615,7 @@ namespace AutoPrintService
 
             if (failedDir.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading Failed Directory from " + configFile + ""), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Failed Directory from " + configFile + ""), EventLogEntryType.Error);
                 createLogFile("Error reading Failed Directory from " + configFile + "");
                 return false;
             }
@@ -622,7 +625,7 @@ namespace AutoPrintService
                 {
                     if (!createFailedDirectory())
                     {
-                        MakeLogEntry(String.Format("Error: unable to start Auto-print Service C#, the configured Failed Directory could not be created: " + failedDir + ""), EventLogEntryType.Error);
+                        MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Service C#, the configured Failed Directory could not be created: " + failedDir + ""), EventLogEntryType.Error);
                         createLogFile("Error: unable to start Auto-print Service C#, the configured Failed Directory could not be created: " + failedDir + "");
                         return false;
                     }
@@ -631,12 +634,12 @@ namespace AutoPrintService
                 //Check of we er in mogen schrijven
                 if (!CheckAccesRules(failedDir))
                 {
-                    MakeLogEntry(String.Format("Error: unable to start Auto-print Service C#, the configured Failed Directory is not accessible: " + failedDir + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Service C#, the configured Failed Directory is not accessible: " + failedDir + ""), EventLogEntryType.Error);
                     createLogFile("Error: unable to start Auto-print Service C#, the configured Failed Directory is not accessible: " + failedDir + "");
                     return false;
                 }
                 createLogFile("Failed Directory: " + failedDir);
-                MakeLogEntry(String.Format("Failed Directory: " + failedDir + ""), EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Failed Directory: " + failedDir + ""), EventLogEntryType.Information);
             }
 
             //Getting the Converted Directory (if it is specified)
@@ -650,12 +653,12 @@ namespace AutoPrintService
             //If it is not specified then the Black Ice Printer driver's output directory is used
             if (convDir.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading Converted Directory from " + configFile + ""), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Converted Directory from " + configFile + ""), EventLogEntryType.Error);
                 createLogFile("Error reading Converted Directory from " + configFile + "");
                 // A missing converted directory is not fatal. The printer's own output folder is
                 // used instead, and that folder is neither created nor access-checked here.
                 convDir = GetOutPutDirectoryFromPrinter();
-                MakeLogEntry(String.Format("Converted Directory: Using current printer settings: " + convDir), EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Converted Directory: Using current printer settings: " + convDir), EventLogEntryType.Information);
                 createLogFile("Converted Directory: Using current printer settings: " + convDir);
             }
             else
@@ -665,7 +668,7 @@ namespace AutoPrintService
                 {
                     if (!createConvDirectory())
                     {
-                        MakeLogEntry(String.Format("Error: unable to start Auto-print Service C#, the configured Converted Directory could not be created: " + convDir + ""), EventLogEntryType.Error);
+                        MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Service C#, the configured Converted Directory could not be created: " + convDir + ""), EventLogEntryType.Error);
                         createLogFile("Error: unable to start Auto-print Service C#, the configured Converted Directory could not be created: " + convDir + "");
                         return false;
                     }
@@ -674,11 +677,11 @@ namespace AutoPrintService
                 //Check if we have the rights to write to the output directory, if not write a Log entry
                 if (!CheckAccesRules(convDir))
                 {
-                    MakeLogEntry(String.Format("Error: unable to start Auto-print Service C#, the configured Converted Directory is not accessible: " + convDir + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Service C#, the configured Converted Directory is not accessible: " + convDir + ""), EventLogEntryType.Error);
                     createLogFile("Error: unable to start Auto-print Service C#, the configured Converted Directory is not accessible: " + convDir + "");
                     return false;
                 }
-                MakeLogEntry(String.Format("Converted Directory: " + convDir + ""), EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Converted Directory: " + convDir + ""), EventLogEntryType.Information);
                 createLogFile("Converted Directory: " + convDir + "");
             }
 
@@ -697,7 +700,7 @@ namespace AutoPrintService
             //Check if the Profile exists
             else if (checkProfile(profileName))
             {
-                MakeLogEntry(String.Format("Profile: " + profileName + ""), EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Profile: " + profileName + ""), EventLogEntryType.Information);
                 createLogFile("Profile: " + profileName + "");
                 // loadProfile is set only when the named profile exists on the printer. An unknown
                 // name falls back to the current printer settings.
@@ -726,7 +729,7 @@ namespace AutoPrintService
                 startupDelay = 1;
             }
 
-            MakeLogEntry(String.Format("Startup Delay: " + startupDelay + ""), EventLogEntryType.Information);
+            MakeLogEntry(String.Format("{0}", "Startup Delay: " + startupDelay + ""), EventLogEntryType.Information);
                 createLogFile("Startup Delay: " + startupDelay + "");
             for (int i = 0; i < startupDelay; i++)
                 Thread.Sleep(1000);
@@ -752,13 +755,13 @@ namespace AutoPrintService
                     // resolved once and later stays fixed.
                     procDir = di.FullName;
 
-                    MakeLogEntry(String.Format("Successfully created Processed Directory: " + procDir + ""), EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Processed Directory: " + procDir + ""), EventLogEntryType.Information);
                     createLogFile("Successfully created Processed directory: " + procDir + "");
                     return true;
                 }
                 catch (Exception e)
                 {
-                    MakeLogEntry(String.Format("Error creating Processed Directory: " + e.Message + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Processed Directory: " + e.Message + ""), EventLogEntryType.Error);
                     createLogFile("Error creating Processed Directory: " + e.Message);
                     return false;
                 }
@@ -778,13 +781,13 @@ namespace AutoPrintService
                 {
                     DirectoryInfo di = Directory.CreateDirectory(failedDir);
                     failedDir = di.FullName;
-                    MakeLogEntry(String.Format("Successfully created Failed Directory: " + failedDir + ""), EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Failed Directory: " + failedDir + ""), EventLogEntryType.Information);
                     createLogFile("Successfully created Failed directory: " + failedDir + "");
                     return true;
                 }
                 catch (Exception e)
                 {
-                    MakeLogEntry(String.Format("Error creating Failed Directory: " + e.Message + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Failed Directory: " + e.Message + ""), EventLogEntryType.Error);
                     createLogFile("Error creating Failed Directory: " + e.Message);
                     return false;
                 }
@@ -803,13 +806,13 @@ namespace AutoPrintService
                 {
                     DirectoryInfo di = Directory.CreateDirectory(convDir);
                     convDir = di.FullName;
-                    MakeLogEntry(String.Format("Successfully created Converted (Output) Directory: " + convDir + ""), EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Converted (Output) Directory: " + convDir + ""), EventLogEntryType.Information);
                     createLogFile("Successfully created Converted (Output) directory: " + convDir + "");
                     return true;
                 }
                 catch (Exception e)
                 {
-                    MakeLogEntry(String.Format("Error creating Converted (Output) Directory: " + e.Message + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Converted (Output) Directory: " + e.Message + ""), EventLogEntryType.Error);
                     createLogFile("Error creating Converted (Output) Directory): " + e.Message);
                     return false;
                 }
@@ -827,13 +830,13 @@ namespace AutoPrintService
                 {
                     DirectoryInfo di = Directory.CreateDirectory(monDir);
                     monDir = di.FullName;
-                    MakeLogEntry(String.Format("Successfully created Monitoring Directory: " + monDir + ""), EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Monitoring Directory: " + monDir + ""), EventLogEntryType.Information);
                     createLogFile("Successfully created Monitoring Directory: " + monDir + "");
                     return true;
                 }
                 catch (Exception e)
                 {
-                    MakeLogEntry(String.Format("Error creating Monitoring Directory: " + e.Message + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Monitoring Directory: " + e.Message + ""), EventLogEntryType.Error);
                     createLogFile("Error creating Monitoring Directory: " + e.Message);
                     return false;
                 }
@@ -853,13 +856,13 @@ namespace AutoPrintService
                     DirectoryInfo di = Directory.CreateDirectory(Path.GetDirectoryName(logFile));
                     // Only logFileDir gets the absolute path. logFile keeps the configured value.
                     logFileDir = di.FullName;
-                    MakeLogEntry(String.Format("Successfully created Log directory: " + Path.GetDirectoryName(logFile) + ""), EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Log directory: " + Path.GetDirectoryName(logFile) + ""), EventLogEntryType.Information);
                     createLogFile("Successfully created Log directory: " + Path.GetDirectoryName(logFile) + "");
                     return true;
                 }
                 catch (Exception e)
                 {
-                    MakeLogEntry(String.Format("Error creating Log directory: " + e.Message + ""), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Log directory: " + e.Message + ""), EventLogEntryType.Error);
                     createLogFile("Error creating Log directory: " + e.Message);
                     return false;
                 }
@@ -998,7 +1001,7 @@ namespace AutoPrintService
                 if (!bRet1 || bRet2)
                 {
                     //user can't write or is denied write
-                    MakeLogEntry(String.Format("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
                     createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
                     rtn = false;
                     return rtn;
@@ -1041,7 +1044,7 @@ namespace AutoPrintService
                     if (!bRet3 || bRet4)
                     {
                         //use can't read or is denied read
-                        MakeLogEntry(String.Format("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
+                        MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
                         createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
                         rtn = false;
                         return rtn;
@@ -1055,7 +1058,7 @@ namespace AutoPrintService
             }
             catch
             {
-                MakeLogEntry(String.Format("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
                 createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
                 rtn = false;
                 return rtn;
@@ -1090,6 +1093,8 @@ namespace AutoPrintService
                         createLogFile("Spooler service is not running. Start spooler service!");                      
                     }
                     Thread.Sleep(2000);
+                    // Status keeps the value first read until it is refreshed.
+                    service.Refresh();
                 }
 
             }
@@ -1131,29 +1136,30 @@ namespace AutoPrintService
         /// </summary>
         private bool CheckFileHasCopied(string FilePath)
         {
-            try
+            while (true)
             {
-                if (File.Exists(FilePath))
+                try
                 {
-                    using (File.OpenRead(FilePath))
+                    if (File.Exists(FilePath))
                     {
-                        //File is not locked
-                        return true;
+                        using (File.OpenRead(FilePath))
+                        {
+                            //File is not locked
+                            return true;
+                        }
                     }
-                }
-                else
-                {
-                    //File does not even exist any more.
-                    return false;
-                }
+                    else
+                    {
+                        //File does not even exist any more.
+                        return false;
+                    }
 
-            }
-            catch (Exception)
-            {
-                // Each retry is a recursive call, so one call stack frame is added per 100 ms the
-                // file stays locked.
-                Thread.Sleep(100);
-                return CheckFileHasCopied(FilePath);
+                }
+                catch (Exception)
+                {
+                    // Retried in this loop, 100 ms apart, for as long as the file stays locked.
+                    Thread.Sleep(100);
+                }
             }
         }
 

@@ -60,6 +60,16 @@ namespace TestSupport
             }
         }
 
+        /// <summary>The processor time the service has used so far, from /proc (user and system ticks).</summary>
+        public TimeSpan Cpu
+        {
+            get
+            {
+                string[] stat = File.ReadAllText("/proc/" + process.Id + "/stat").Split(')')[1].Split(' ');
+                return TimeSpan.FromSeconds((long.Parse(stat[12]) + long.Parse(stat[13])) / 100.0);
+            }
+        }
+
         public int Count(string folder) { return Directory.Exists(Folder(folder)) ? Directory.GetFiles(Folder(folder)).Length : 0; }
 
         public bool Exited(int seconds)
@@ -73,7 +83,7 @@ namespace TestSupport
             Run("kill", "-TERM " + process.Id);
         }
 
-        static void Run(string file, string args)
+        public static void Run(string file, string args)
         {
             using (Process p = Process.Start(new ProcessStartInfo(file, args) { UseShellExecute = false }))
                 p.WaitForExit();

@@ -362,9 +362,9 @@ Public Class Form1
                 PrinterDefault, RetValProfile, RetValProfile.Capacity, m_szIniFile)
 
             If RetChars > 0 Then
-                ' FindString picks the first item starting with the saved text, ignoring case. No
+                ' FindStringExact picks the first item equal to the saved text, ignoring case. No
                 ' match falls back to item 0.
-                Dim idx As Integer = profile_ComboBox.FindString(RetValProfile.ToString())
+                Dim idx As Integer = profile_ComboBox.FindStringExact(RetValProfile.ToString())
                 If idx > -1 Then
                     profile_ComboBox.SelectedIndex = idx
                 Else

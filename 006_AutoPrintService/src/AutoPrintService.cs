@@ -179,7 +179,7 @@ namespace AutoPrintService
             {
                 // A failure here is only logged. OnStart still returns normally, so the service is
                 // reported as started.
-                MakeLogEntry(String.Format("ERROR: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "ERROR: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
             }
             base.OnStart(args);
         }
@@ -444,7 +444,7 @@ namespace AutoPrintService
             catch (Exception ex)
             {
                 // Logging never throws to the caller. A failed write is reported to the event log.
-                MakeLogEntry(String.Format("Error creating Log file: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error creating Log file: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
             }
        }
 
@@ -476,10 +476,10 @@ namespace AutoPrintService
                 // startup.
                 if (logFileName.Length < 1)
                 {
-                    MakeLogEntry(String.Format("Error reading Log file location from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error reading Log file location from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
                     return false;
                 }
-                MakeLogEntry(String.Format("Log file: " + logFile), System.Diagnostics.EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Log file: " + logFile), System.Diagnostics.EventLogEntryType.Information);
                 string logDirectory = System.IO.Path.GetDirectoryName(logFile);
                 if ((System.IO.Directory.Exists(logDirectory) == false))
                 {
@@ -488,21 +488,21 @@ namespace AutoPrintService
                         // With the directory missing, this file write fails and ends up in the
                         // event log as well.
                         createLogFile("Error creating Log directory: " + logDirectory);
-                        MakeLogEntry(String.Format("Error creating Log directory: " + logDirectory), System.Diagnostics.EventLogEntryType.Error);
+                        MakeLogEntry(String.Format("{0}", "Error creating Log directory: " + logDirectory), System.Diagnostics.EventLogEntryType.Error);
                         return false;
                     }
                 }
 
                 if (CheckAccesRules(logDirectory) == false)
                 {
-                    MakeLogEntry(String.Format("Error writing Log directory: " + logDirectory), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error writing Log directory: " + logDirectory), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error writing Log directory: " + logDirectory);
                     return false;
                 }
             }
             catch
             {
-                MakeLogEntry(String.Format("Error reading Log file from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Log file from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
                 return false;
             }
             createLogFile("Auto-print Multi-Threaded Service C# Sample 16.0.4.446");
@@ -538,7 +538,7 @@ namespace AutoPrintService
             monDir = monDirectory.ToString(); 
             if (monDir.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading Monitored Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Monitored Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("Error reading Monitored Directory from " + sIniFile);
                 return false;
             }
@@ -546,7 +546,7 @@ namespace AutoPrintService
             {
                 if (!createMonDirectory())
                 {
-                    MakeLogEntry(String.Format("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Monitored Directory could not be created: " + monDir), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Multi-Threaded Service C#, the configured Monitored Directory could not be created: " + monDir), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Monitored Directory could not be created: " + monDir);
                     return false;
                 }
@@ -554,18 +554,18 @@ namespace AutoPrintService
             //check the access
             if (!CheckAccesRules(monDir))
             {
-                MakeLogEntry(String.Format("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Monitored Directory is not accessible: " + monDir), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Multi-Threaded Service C#, the configured Monitored Directory is not accessible: " + monDir), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Monitored Directory could is not accessible: " + monDir);
                 return false;
             }
-            MakeLogEntry(String.Format("Monitored Directory: " + monDir), System.Diagnostics.EventLogEntryType.Information);
+            MakeLogEntry(String.Format("{0}", "Monitored Directory: " + monDir), System.Diagnostics.EventLogEntryType.Information);
             createLogFile("Monitored Directory: " + monDir);
  
             GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Processed Directory", "", procDirectory, 256, sIniFile);
             procDir = procDirectory.ToString();
             if (procDir.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading Processed Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Processed Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("Error reading Processed Directory from " + sIniFile);
                 return false;
             }
@@ -573,7 +573,7 @@ namespace AutoPrintService
             {
                 if (!createProcDirectory())
                 {
-                    MakeLogEntry(String.Format("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Processed Directory could not be created: " + procDir), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Multi-Threaded Service C#, the configured Processed Directory could not be created: " + procDir), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Processed Directory could not be created: " + procDir);
                     return false;
                 }
@@ -581,18 +581,18 @@ namespace AutoPrintService
             //Check the access
             if (!CheckAccesRules(procDir))
             {
-                MakeLogEntry(String.Format("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Processed Directory is not accessible:  " + procDir), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Multi-Threaded Service C#, the configured Processed Directory is not accessible:  " + procDir), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Processed Directory is not accessible: " + procDir);
                 return false;
             }
-            MakeLogEntry(String.Format("Processed Directory: " + procDir), System.Diagnostics.EventLogEntryType.Information);
+            MakeLogEntry(String.Format("{0}", "Processed Directory: " + procDir), System.Diagnostics.EventLogEntryType.Information);
             createLogFile("Processed Directory: " + procDir);
 
             GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Failed Directory", "", failedDirectory, 256, sIniFile);
             failedDir = failedDirectory.ToString();
             if (failedDir.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading Failed Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Failed Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("Error reading Failed Directory from " + sIniFile);
                 return false;
             }
@@ -600,7 +600,7 @@ namespace AutoPrintService
             {
                 if (!createFailedDirectory())
                 {
-                    MakeLogEntry(String.Format("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Failed Directory could not be created: " + failedDir), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Multi-Threaded Service C#, the configured Failed Directory could not be created: " + failedDir), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Failed Directory could not be created: " + failedDir);
                     return false;
                 }
@@ -608,19 +608,19 @@ namespace AutoPrintService
             //Check the access
             if (!CheckAccesRules(failedDir))
             {
-                MakeLogEntry(String.Format("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Failed Directory is not accessible: " + failedDir), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Multi-Threaded Service C#, the configured Failed Directory is not accessible: " + failedDir), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Failed Directory is not accessible: " + failedDir);
                 return false;
             }
             createLogFile("Failed Directory: " + failedDir);
-            MakeLogEntry(String.Format("Failed Directory: " + failedDir), System.Diagnostics.EventLogEntryType.Information);
+            MakeLogEntry(String.Format("{0}", "Failed Directory: " + failedDir), System.Diagnostics.EventLogEntryType.Information);
 
 
             GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Converted Directory", "", convertedDirectpry, 256, sIniFile);
             convDir = convertedDirectpry.ToString();
             if (convDir.Length < 1)
             {
-                MakeLogEntry(String.Format("Error reading Converted Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error reading Converted Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("Error reading Converted Directory from " + sIniFile);
                 return false;
             }
@@ -628,7 +628,7 @@ namespace AutoPrintService
             {
                 if (!createConvDirectory())
                 {
-                    MakeLogEntry(String.Format("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Converted Directory could not be created: " + convDir), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Multi-Threaded Service C#, the configured Converted Directory could not be created: " + convDir), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Converted Directory could not be created: " + convDir);
                     return false;
                 }
@@ -636,11 +636,11 @@ namespace AutoPrintService
             //Check the access
             if (!CheckAccesRules(convDir))
             {
-                MakeLogEntry(String.Format("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Converted Directory is not accessible: " + convDir), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "Error: unable to start Auto-print Multi-Threaded Service C#, the configured Converted Directory is not accessible: " + convDir), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("Error: unable to start Auto-print Multi-Threaded Service C#, the configured Converted Directory is not accessible: " + convDir);
                 return false;
             }
-            MakeLogEntry(String.Format("Converted Directory: " + convDir), System.Diagnostics.EventLogEntryType.Information);
+            MakeLogEntry(String.Format("{0}", "Converted Directory: " + convDir), System.Diagnostics.EventLogEntryType.Information);
             createLogFile("Converted Directory: " + convDir);
 
 
@@ -658,7 +658,7 @@ namespace AutoPrintService
                 // every job, whichever printer that job gets.
                 if (checkProfile(profileName, printers[0]))
                 {
-                    MakeLogEntry(String.Format("Profile: " + profileName), System.Diagnostics.EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Profile: " + profileName), System.Diagnostics.EventLogEntryType.Information);
                     createLogFile("Profile: " + profileName);
 
                 }
@@ -704,7 +704,7 @@ namespace AutoPrintService
             {
                 startupDelay = 1;
             }
-            MakeLogEntry(String.Format("Startup Delay: " + sValue), System.Diagnostics.EventLogEntryType.Information);
+            MakeLogEntry(String.Format("{0}", "Startup Delay: " + sValue), System.Diagnostics.EventLogEntryType.Information);
             createLogFile("Startup Delay: " + sValue);
             //adds some "time" until the user is logged in.
             for (int i = 0; i < startupDelay; i++)
@@ -731,13 +731,13 @@ namespace AutoPrintService
                     // The field is replaced by the full path, so a relative ini value is absolute
                     // from here on. The other directory methods do the same.
                     procDir = d.FullName;
-                    MakeLogEntry(String.Format("Successfully created Processed Directory: " + procDir), System.Diagnostics.EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Processed Directory: " + procDir), System.Diagnostics.EventLogEntryType.Information);
                     createLogFile("Successfully created Processed directory: " + procDir);
                     return true;
                 }
                 catch (Exception ex)
                 {
-                    MakeLogEntry(String.Format("Error creating Processed Directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Processed Directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error creating Processed Directory: " + ex.Message);
                     return false;
                 }
@@ -753,13 +753,13 @@ namespace AutoPrintService
                 {
                     DirectoryInfo d = Directory.CreateDirectory(failedDir);
                     failedDir = d.FullName;
-                    MakeLogEntry(String.Format("Successfully created Failed Directory: " + failedDir), System.Diagnostics.EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Failed Directory: " + failedDir), System.Diagnostics.EventLogEntryType.Information);
                     createLogFile("Successfully created Failed directory: " + failedDir);
                     return true;
                 }
                 catch (Exception ex)
                 {
-                    MakeLogEntry(String.Format("Error creating Failed Directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Failed Directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error creating Failed Directory: " + ex.Message);
                     return false;
                 }
@@ -775,13 +775,13 @@ namespace AutoPrintService
                 {
                     DirectoryInfo d = Directory.CreateDirectory(convDir);
                     convDir = d.FullName;
-                    MakeLogEntry(String.Format("Successfully created Converted (Output) Directory: " + convDir), System.Diagnostics.EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Converted (Output) Directory: " + convDir), System.Diagnostics.EventLogEntryType.Information);
                     createLogFile("Successfully created Converted (Output) directory: " + convDir);
                     return true;
                 }
                 catch (Exception ex)
                 {
-                    MakeLogEntry(String.Format("Error creating Converted (Output) Directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Converted (Output) Directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error creating Converted (Output) Directory): " + ex.Message);
                     return false;
                 }
@@ -798,13 +798,13 @@ namespace AutoPrintService
                 {
                     DirectoryInfo d = Directory.CreateDirectory(monDir);
                     monDir = d.FullName;
-                    MakeLogEntry(String.Format("Successfully created Monitoring Directory: " + monDir), System.Diagnostics.EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Monitoring Directory: " + monDir), System.Diagnostics.EventLogEntryType.Information);
                     createLogFile("Successfully created Monitoring Directory: " + monDir);
                     return true;
                 }
                 catch (Exception ex)
                 {
-                    MakeLogEntry(String.Format("Error creating Monitoring Directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Monitoring Directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error creating Monitoring Directory: " + ex.Message);
                     return false;
                 }
@@ -821,13 +821,13 @@ namespace AutoPrintService
                     DirectoryInfo d = Directory.CreateDirectory(System.IO.Path.GetDirectoryName(logFile));
                     // Only logFileDir is updated, and logFile keeps its ini value.
                     logFileDir = d.FullName;
-                    MakeLogEntry(String.Format("Successfully created Log directory: " + System.IO.Path.GetDirectoryName(logFile)), System.Diagnostics.EventLogEntryType.Information);
+                    MakeLogEntry(String.Format("{0}", "Successfully created Log directory: " + System.IO.Path.GetDirectoryName(logFile)), System.Diagnostics.EventLogEntryType.Information);
                     createLogFile("Successfully created Log directory: " + System.IO.Path.GetDirectoryName(logFile));
                     return true;
                 }
                 catch (Exception ex)
                 {
-                    MakeLogEntry(String.Format("Error creating Log directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error creating Log directory: " + ex.Message), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error creating Log directory: " + ex.Message);
                     return false;
                 }
@@ -891,7 +891,7 @@ namespace AutoPrintService
                 }
                 if (bAccess == false || bDeny == true)
                 {
-                    MakeLogEntry(String.Format("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
                     return false;
                 }
@@ -915,7 +915,7 @@ namespace AutoPrintService
                 }
                 if (bAccess2 == false || bDeny2 == true)
                 {
-                    MakeLogEntry(String.Format("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
                     return false;
                 }
@@ -923,7 +923,7 @@ namespace AutoPrintService
             }
             catch
             {
-                MakeLogEntry(String.Format("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), System.Diagnostics.EventLogEntryType.Error);
+                MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), System.Diagnostics.EventLogEntryType.Error);
                 createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
                 return false;
             }
@@ -1016,20 +1016,20 @@ namespace AutoPrintService
             {
                 if (BIAPIsBlackIcePrinter(sPrinterName))
                 {
-                    MakeLogEntry(String.Format("The configured Printer in the Auto Print Multi-Threaded Service C# Sample.ini \"" + sPrinterName + "\" cannot be used with Auto-print SDK Demo. For using the Auto-print SDK Demo, Black Ice Printer Driver version 14.16 or higher is required."), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "The configured Printer in the Auto Print Multi-Threaded Service C# Sample.ini \"" + sPrinterName + "\" cannot be used with Auto-print SDK Demo. For using the Auto-print SDK Demo, Black Ice Printer Driver version 14.16 or higher is required."), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("The configured Printer in the Auto Print Multi-Threaded Service C# Sample.ini \"" + sPrinterName + "\" cannot be used with Auto-print SDK Demo. For using the Auto-print SDK Demo, Black Ice Printer Driver version 14.16 or higher is required.");
                     return false;
                 }
                 else
                 {
-                    MakeLogEntry(String.Format("The configured Printer in the Auto Print Multi-Threaded Service C# Sample.ini \"" + sPrinterName + "\" does not exist or is not a Black Ice Printer."), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "The configured Printer in the Auto Print Multi-Threaded Service C# Sample.ini \"" + sPrinterName + "\" does not exist or is not a Black Ice Printer."), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("The configured Printer in the Auto Print Multi-Threaded Service C# Sample.ini \"" + sPrinterName + "\" does not exist or is not a Black Ice Printer.");
                     return false;
                 }
             }
             else
             {
-                MakeLogEntry(String.Format("Using printer driver: " + sPrinterName), System.Diagnostics.EventLogEntryType.Information);
+                MakeLogEntry(String.Format("{0}", "Using printer driver: " + sPrinterName), System.Diagnostics.EventLogEntryType.Information);
                 createLogFile("Using printer driver: " + sPrinterName);
             }
             return true;
@@ -1060,7 +1060,7 @@ namespace AutoPrintService
                 int result = eInitialize(82, "Black Ice Auto-print SDK", "Black Ice", "not specified");
                 if (0 != result)
                 {
-                    MakeLogEntry(String.Format("Error while initializing eLicense.dll!: " + result), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error while initializing eLicense.dll!: " + result), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error while initializing eLicense.dll!: " + result);
                     return;
                 }
@@ -1081,14 +1081,14 @@ namespace AutoPrintService
                     }
                     else
                     {
-                        MakeLogEntry(String.Format("Error reading the Demo period!: " + result), System.Diagnostics.EventLogEntryType.Error);
+                        MakeLogEntry(String.Format("{0}", "Error reading the Demo period!: " + result), System.Diagnostics.EventLogEntryType.Error);
                         createLogFile("Error reading the Demo period!: " + result);
                         return;
                     }
                 }
                 else
                 {
-                    MakeLogEntry(String.Format("Error reading the Demo period!: " + result), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error reading the Demo period!: " + result), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error reading the Demo period!: " + result);
                     return;
                 }
@@ -1109,7 +1109,7 @@ namespace AutoPrintService
                 string printerName = printerNameBuilder.ToString();
                 if (printerName.Length < 1)
                 {
-                    MakeLogEntry(String.Format("Error reading printer name " + iCount.ToString() + " from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
+                    MakeLogEntry(String.Format("{0}", "Error reading printer name " + iCount.ToString() + " from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("Error reading printer name " + iCount.ToString() + " from " +sIniFile);
                     return false;
                 }
