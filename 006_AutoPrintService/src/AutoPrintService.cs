@@ -284,11 +284,12 @@ namespace AutoPrintService
                     if (copyCount > 0)
                     {
                         createLogFile("Started printing.");
-                        filePath.Clear();
-                        // Copy and clear under one lock, so a path added by OnChanged in between
-                        // lands in the next batch instead of being lost or printed twice.
+                        // Copy and clear under one lock, the one OnChanged holds while it reads
+                        // both lists, so a path added by OnChanged in between lands in the next
+                        // batch instead of being lost or printed twice.
                         lock (tempFileList)
                         {
+                            filePath.Clear();
                             filePath.AddRange(tempFileList);
                             tempFileList.Clear();
                         }
@@ -393,9 +394,9 @@ namespace AutoPrintService
                             // same file seen with a different letter case counts as new.
                             exists = !ContainsLoop(tempFileList, e.FullPath) && !ContainsLoop(filePath, e.FullPath);
                         }
-                        if (exists == true)
+                        // A file that is gone before it can be read is not queued.
+                        if (exists == true && CheckFileHasCopied(e.FullPath))
                         {
-                            while (!CheckFileHasCopied(e.FullPath));
                             lock (tempFileList)
                             {
                                 //if not it adds the new filename
@@ -523,6 +524,7 @@ namespace AutoPrintService
             returnValue = GetPrivateProfileInt("Printer Settings", "Number of Printers", 1, sIniFile);
             if (!AddPrinter(sIniFile, returnValue))
             {
+                BIAPUnInitialize();
                 return false;
             }
 
@@ -654,9 +656,9 @@ namespace AutoPrintService
             }
             else
             {
-                // The profile is checked only on the first configured printer but is passed to
-                // every job, whichever printer that job gets.
-                if (checkProfile(profileName, printers[0]))
+                // The profile is checked only on the first configured printer, when there is one,
+                // but is passed to every job, whichever printer that job gets.
+                if (printers.Count > 0 && checkProfile(profileName, printers[0]))
                 {
                     MakeLogEntry(String.Format("{0}", "Profile: " + profileName), System.Diagnostics.EventLogEntryType.Information);
                     createLogFile("Profile: " + profileName);
@@ -952,6 +954,8 @@ namespace AutoPrintService
                         createLogFile("Spooler service is not running. Start spooler service!");
                     }
                     Thread.Sleep(2000);
+                    // Status keeps the value first read until it is refreshed.
+                    spooler.Refresh();
                 }
             }
             while (spooler.Status != ServiceControllerStatus.Running);
@@ -988,24 +992,25 @@ namespace AutoPrintService
         /// </summary>
         private bool CheckFileHasCopied(string FilePath)
         {
-            try
+            while (true)
             {
-                if (System.IO.File.Exists(FilePath))
+                try
                 {
-                    // The stream is closed immediately. Opening it only proves that the file is
-                    // available.
-                    using (System.IO.File.OpenRead(FilePath))
-                        return true;
+                    if (System.IO.File.Exists(FilePath))
+                    {
+                        // The stream is closed immediately. Opening it only proves that the file
+                        // is available.
+                        using (System.IO.File.OpenRead(FilePath))
+                            return true;
+                    }
+                    else
+                        return false;
                 }
-                else
-                    return false;
-            }
-            catch (Exception)
-            {
-                // Any open failure retries after 100 ms by recursion, so each retry adds a stack
-                // frame until the open succeeds.
-                Thread.Sleep(100);
-                return CheckFileHasCopied(FilePath);
+                catch (Exception)
+                {
+                    // Any open failure retries after 100 ms in this loop until the open succeeds.
+                    Thread.Sleep(100);
+                }
             }
         }
 
