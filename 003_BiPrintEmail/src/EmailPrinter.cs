@@ -81,17 +81,15 @@ namespace BiPrintEmail
 
         #region Check OS Bit
         /// <summary>
-        /// Returns false only for a 32-bit OS: the process reports x86 and PROCESSOR_ARCHITEW6432
-        /// is unset. A 32-bit process on 64-bit Windows has that variable set, so it gets true and
-        /// the 64-bit library.
+        /// Returns false for a 32-bit process: the process reports x86, on a 32-bit OS and on
+        /// 64-bit Windows alike, and can load only the 32-bit library.
         /// </summary>
         private bool Is64Bit()
         {
             string osArc = System.Environment.GetEnvironmentVariable("PROCESSOR_ARCHITECTURE");
-            string osArcEW = System.Environment.GetEnvironmentVariable("PROCESSOR_ARCHITEW6432");
 
             // Any other architecture value, including a missing one, counts as 64-bit.
-            if ((osArc == "x86") && (osArcEW == null))
+            if (osArc == "x86")
             {
                 return false;
             }
@@ -354,9 +352,14 @@ namespace BiPrintEmail
                     {
                         throw new IOException("Invalid attachment file name: " + att.FileName);
                     }
+                    // A name already saved gets a number, so two attachments with the same name
+                    // keep their own files: report.txt, then report(1).txt.
+                    string sBaseName = Path.GetFileNameWithoutExtension(sFullFileName), sExtension = Path.GetExtension(sFullFileName);
+                    for (int i = 1; File.Exists(sFullFileName); i++)
+                    {
+                        sFullFileName = Path.Combine(sTempDir, String.Format("{0}({1}){2}", sBaseName, i, sExtension));
+                    }
                     Program.Log("Saving attachment: " + sFullFileName);
-                    // Two attachments with the same name write the same file, and that path is
-                    // added to the list twice.
                     att.Save(sFullFileName);
                     while(!CheckFileHasCopied(sFullFileName));
                     Program.Log("Adding attachment to file list: " + sFullFileName);

@@ -96,6 +96,14 @@ namespace BiPrintEmail.Tests
         }
 
         [Fact]
+        public void AttachmentsOfOneNameArePrintedEach()
+        {
+            Assert.Equal(0, Print("same_names.eml", Out("notes"), AttachmentsOnly, "6").ExitCode);
+            Assert.Equal("First note.", Read("note.tif"));
+            Assert.Equal("Second note.", Read("note(1).tif"));
+        }
+
+        [Fact]
         public void PreviewModePrintsIntoThePrintersOwnFolder()
         {
             File.WriteAllText(Path.Combine(printers, "BlackIce_TIFF.ini"), File.ReadAllText(Path.Combine(printers, "BlackIce_TIFF.ini")).Replace(@"<<HOME>>\BlackIceOutput", Out("preview")));
