@@ -61,12 +61,36 @@ namespace TestSupport
         }
 
         /// <summary>The processor time the service has used so far, from /proc (user and system ticks).</summary>
-        public TimeSpan Cpu
+        TimeSpan Cpu
         {
             get
             {
                 string[] stat = File.ReadAllText("/proc/" + process.Id + "/stat").Split(')')[1].Split(' ');
                 return TimeSpan.FromSeconds((long.Parse(stat[12]) + long.Parse(stat[13])) / 100.0);
+            }
+        }
+
+        /// <summary>Whether the service keeps a processor busy for more than half of two seconds.</summary>
+        public bool KeepsAProcessorBusy()
+        {
+            TimeSpan before = Cpu;
+            Thread.Sleep(2000);
+            return Cpu - before >= TimeSpan.FromSeconds(1);
+        }
+
+        /// <summary>Starts the service while the CUPS scheduler, its spooler, is stopped, and starts
+        /// the scheduler again once the service logs that it waits for it.</summary>
+        public void StartWithoutSpooler(Action start)
+        {
+            Run("pkill", "-x cupsd");
+            try
+            {
+                start();
+                WaitFor(() => Log.Contains("Spooler service is not running."));
+            }
+            finally
+            {
+                Run("cupsd", "");
             }
         }
 
@@ -83,7 +107,7 @@ namespace TestSupport
             Run("kill", "-TERM " + process.Id);
         }
 
-        public static void Run(string file, string args)
+        static void Run(string file, string args)
         {
             using (Process p = Process.Start(new ProcessStartInfo(file, args) { UseShellExecute = false }))
                 p.WaitForExit();

@@ -50,16 +50,7 @@ namespace AutoPrintMultiThreadedService.Tests
             using (ServiceRunner service = new ServiceRunner())
             {
                 service.Drop("first.doc");
-                ServiceRunner.Run("pkill", "-x cupsd");
-                try
-                {
-                    Start(service, "BlackIce_TIFF");
-                    service.WaitFor(() => service.Log.Contains("Spooler service is not running."));
-                }
-                finally
-                {
-                    ServiceRunner.Run("cupsd", "");
-                }
+                service.StartWithoutSpooler(() => Start(service, "BlackIce_TIFF"));
                 service.WaitFor(() => service.Count("Processed") == 1);
             }
         }
@@ -75,12 +66,8 @@ namespace AutoPrintMultiThreadedService.Tests
                 File.Delete(Path.Combine(service.Folder("Monitored"), "gone.tmp.doc"));
                 service.Drop("later.doc");
                 service.WaitFor(() => service.Count("Processed") == 1);
-
-                // The watcher's handler for the deleted file has returned: the idle service keeps
-                // no processor busy.
-                System.TimeSpan before = service.Cpu;
-                System.Threading.Thread.Sleep(2000);
-                Assert.True(service.Cpu - before < System.TimeSpan.FromSeconds(1), "The idle service keeps a processor busy.");
+                // The watcher's handler for the deleted file has returned.
+                Assert.False(service.KeepsAProcessorBusy());
             }
         }
 
