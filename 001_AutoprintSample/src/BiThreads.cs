@@ -13,7 +13,7 @@ namespace Autoprint_Sample
     /// </summary>
     class BiThreads
     {
-        //The current form from which we start the printer tread - used for call-backs
+        //The current form from which we start the printer thread - used for call-backs
         public frmMain frame;
 
         //Printing methods and file generation methods used with the printer
@@ -420,20 +420,20 @@ namespace Autoprint_Sample
 
             try
             {
-                int iCounter = BiDevmode.LoadBlackIceDEVMODE(thPrinter);
+                int iInstanceBD = BiDevmode.LoadBlackIceDEVMODE(thPrinter);
 
                 // A profile counts as merging only when multipage images and keeping existing
                 // files are both enabled. Either one alone gives false.
-                if (BiDevmode.IsMultipageImageEnabled(iCounter))
+                if (BiDevmode.IsMultipageImageEnabled(iInstanceBD))
                 {
-                    if (BiDevmode.IsKeepExistingFilesEnabled(iCounter))
+                    if (BiDevmode.IsKeepExistingFilesEnabled(iInstanceBD))
                     {
                         ret = true;
                     }
                 }
                 // Each load is paired with a release of the same handle. The same is done in each
                 // settings reader below, which reloads the profile on every call.
-                BiDevmode.ReleaseBlackIceDEVMODE(iCounter);
+                BiDevmode.ReleaseBlackIceDEVMODE(iInstanceBD);
                 return ret;
             }
             catch (Exception e)
@@ -451,9 +451,9 @@ namespace Autoprint_Sample
         {
             try
             {
-                int iCounter = BiDevmode.LoadBlackIceDEVMODE(thPrinter);
-                int res = BiDevmode.GetFileGenerationMethod(iCounter);
-                BiDevmode.ReleaseBlackIceDEVMODE(iCounter);
+                int iInstanceBD = BiDevmode.LoadBlackIceDEVMODE(thPrinter);
+                int res = BiDevmode.GetFileGenerationMethod(iInstanceBD);
+                BiDevmode.ReleaseBlackIceDEVMODE(iInstanceBD);
                 return res;
             }
             catch (Exception e)
@@ -472,9 +472,9 @@ namespace Autoprint_Sample
         {
             try
             {
-                int iCounter = BiDevmode.LoadBlackIceDEVMODE(thPrinter);
-                string res = BiDevmode.GetImageFileName(iCounter);
-                BiDevmode.ReleaseBlackIceDEVMODE(iCounter);
+                int iInstanceBD = BiDevmode.LoadBlackIceDEVMODE(thPrinter);
+                string res = BiDevmode.GetImageFileName(iInstanceBD);
+                BiDevmode.ReleaseBlackIceDEVMODE(iInstanceBD);
                 return res;
             }
             catch (Exception e)
@@ -494,9 +494,9 @@ namespace Autoprint_Sample
         {
             try
             {
-                int iCounter = BiDevmode.LoadBlackIceDEVMODE(thPrinter);
-                string res = BiDevmode.GetFileExtension(iCounter);
-                BiDevmode.ReleaseBlackIceDEVMODE(iCounter);
+                int iInstanceBD = BiDevmode.LoadBlackIceDEVMODE(thPrinter);
+                string res = BiDevmode.GetFileExtension(iInstanceBD);
+                BiDevmode.ReleaseBlackIceDEVMODE(iInstanceBD);
                 return res;
             }
             catch (Exception e)

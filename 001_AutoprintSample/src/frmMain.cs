@@ -80,7 +80,7 @@ namespace Autoprint_Sample
         private string szLogDir = string.Empty;
         private string szLogFile = string.Empty;
         private string szInputDir = string.Empty;
-        private bool inicializeOk = true;
+        private bool initializeOk = true;
         // Web Help Info
         public const string ONLINE_HELP = "http://www.vendor.example/Help/Tools/Auto-print%20SDK/webhelp/Auto-print_C_Sample.htm";
         // Status Info
@@ -639,7 +639,7 @@ namespace Autoprint_Sample
                 {
                     string szError = BiAutoPrint.BIAPGetErrorString( BiAutoPrint.BIAPLastError );
                     MessageBox.Show("Error initializing BiAutoPrint32.ocx.\n" + szError, "Auto-print C# Sample");
-                    inicializeOk = false;
+                    initializeOk = false;
                     this.Close();
                     return;
                 }
@@ -648,7 +648,7 @@ namespace Autoprint_Sample
             {
                 MessageBox.Show("The sample cannot find the BiAutoPrint32.dll. Please make sure that the file name is BiAutoPrint32.dll and it’s located in the sample executable file’s directory."
                                 , "Auto-print C# Sample");
-                inicializeOk = false;
+                initializeOk = false;
                 Close();
                 return;
             }  
@@ -861,7 +861,7 @@ namespace Autoprint_Sample
         {
             try
             {
-                if (inicializeOk)
+                if (initializeOk)
                 {
                     // The AppData folder is created so the INI file can be written inside it.
                     if (!Directory.Exists(Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) + "\\Auto-print SDK"))
@@ -904,9 +904,7 @@ namespace Autoprint_Sample
 
         private Boolean CheckPrinter(string PrinterName)
         {
-            Boolean bGood = false;
-            bGood = BiAutoPrint.BIAPIsSupportedPrinter(PrinterName);
-            return bGood;
+            return BiAutoPrint.BIAPIsSupportedPrinter(PrinterName);
         }
 
         private void input_Dir_Button_Click(object sender, System.EventArgs e)
@@ -1374,7 +1372,7 @@ namespace Autoprint_Sample
 
                 foreach (FileSystemAccessRule ar in dsAccessRules)
                 {
-                    if ((int)(FileSystemRights.Read | FileSystemRights.ListDirectory | FileSystemRights.Write) == (int)(FileSystemRights.Read | FileSystemRights.ListDirectory | FileSystemRights.Write & ar.FileSystemRights))
+                    if ((FileSystemRights.Read | FileSystemRights.ListDirectory | FileSystemRights.Write) == (FileSystemRights.Read | FileSystemRights.ListDirectory | FileSystemRights.Write & ar.FileSystemRights))
                     {
                         if (ar.AccessControlType == AccessControlType.Allow)
                             hasReadAccess = true;
@@ -1394,8 +1392,8 @@ namespace Autoprint_Sample
                 else
                 {
                     // A second pass over a freshly read ACL, this time testing only the Read bit.
-                    Boolean hasWriteAccess2 = false;
-                    Boolean hasWriteDeny2 = false;
+                    Boolean hasReadAccess2 = false;
+                    Boolean hasReadDeny2 = false;
 
                     DirectorySecurity ds2 = StandIns.DirectoryAccess.GetAccessControl(szPath);
 
@@ -1412,16 +1410,16 @@ namespace Autoprint_Sample
 
                     foreach (FileSystemAccessRule ar2 in dsAccessRules2)
                     {
-                        if ((int)FileSystemRights.Read == (int)(FileSystemRights.Read & ar2.FileSystemRights))
+                        if (FileSystemRights.Read == (FileSystemRights.Read & ar2.FileSystemRights))
                         {
                             if (ar2.AccessControlType == AccessControlType.Allow)
-                                hasWriteAccess2 = true;
+                                hasReadAccess2 = true;
                             else if (ar2.AccessControlType == AccessControlType.Deny)
-                                hasWriteDeny2 = true;
+                                hasReadDeny2 = true;
                         }
                     }
 
-                    if (!hasWriteAccess2 || hasWriteDeny2)
+                    if (!hasReadAccess2 || hasReadDeny2)
                     {
                         MessageBox.Show("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.", "Auto-print C# Sample - Inaccessible folder.");
                         createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
@@ -1618,9 +1616,9 @@ namespace Autoprint_Sample
             try
             {
                 Int32 iInstanceBD = BiDevmode.LoadBlackIceDEVMODE(m_szActualPrn);
-                string szOldOutpurPath = BiDevmode.GetOutputDirectory(iInstanceBD);
+                string szOldOutputPath = BiDevmode.GetOutputDirectory(iInstanceBD);
                 BiDevmode.ReleaseBlackIceDEVMODE(iInstanceBD);
-                szOldOutpurPath = Environment.ExpandEnvironmentVariables(szOldOutpurPath.Replace("<<", "%").Replace(">>", "%"));
+                szOldOutputPath = Environment.ExpandEnvironmentVariables(szOldOutputPath.Replace("<<", "%").Replace(">>", "%"));
                 String szCurrentOutPutPath = Environment.ExpandEnvironmentVariables(output_Dir_TextBox.Text.Replace("<<", "%").Replace(">>", "%"));
 
                 PrinterSettings ps = new PrinterSettings();
@@ -1631,7 +1629,7 @@ namespace Autoprint_Sample
                 // The text box follows the printer's new output folder only if it still showed the
                 // printer's old one, both compared after expansion. A folder the user picked
                 // separately is kept.
-                if (szCurrentOutPutPath.Equals(szOldOutpurPath))
+                if (szCurrentOutPutPath.Equals(szOldOutputPath))
                 {
                     Int32 iInstanceBD2 = BiDevmode.LoadBlackIceDEVMODE(m_szActualPrn);
                     string szOutputDirPath = BiDevmode.GetOutputDirectory(iInstanceBD2);
