@@ -54,7 +54,7 @@ Public Class Form1
     ''' Cleared only when BiAutoPrint initialisation fails in Load. It gates cleanup and saving in
     ''' FormClosing.
     ''' </summary>
-    Private inicializeOk As Boolean = True
+    Private initializeOk As Boolean = True
     Private isInputText As Boolean = False
     Private isOutputText As Boolean = False
     Private isProcText As Boolean = False
@@ -117,7 +117,7 @@ Public Class Form1
     Declare Function GetPrivateProfileString Lib "kernel32" Alias _
     "GetPrivateProfileStringA" (ByVal lpApplicationName As String, _
       ByVal lpKeyName As String, ByVal lpDefault As String, _
-      ByVal lpRetunedString As StringBuilder, ByVal nSize As Integer,
+      ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer,
       ByVal lpFileName As String) As Integer
 
     Declare Function WritePrivateProfileString Lib "kernel32" Alias _
@@ -178,7 +178,7 @@ Public Class Form1
         Dim PrinterName As String = ""
         Dim RetChars As Integer
         Try
-            ' On failure inicializeOk is cleared, so FormClosing neither calls BIAPUnInitialize
+            ' On failure initializeOk is cleared, so FormClosing neither calls BIAPUnInitialize
             ' nor saves settings.
             If Not BiAutoPrint.BIAPInitialize() Then
 
@@ -186,7 +186,7 @@ Public Class Form1
 
                 MessageBox.Show("Error initializing BiAutoPrint32.ocx." + vbCrLf + szErrorStr, "Auto-print VB.NET Sample", _
                      MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-                inicializeOk = False
+                initializeOk = False
                 ' Close during Load still raises FormClosing. The Return stops the rest of Load
                 ' from running.
                 Close()
@@ -194,7 +194,7 @@ Public Class Form1
             End If
         Catch ex As Exception
 
-            inicializeOk = False
+            initializeOk = False
             MessageBox.Show("The sample cannot find the BiAutoPrint32.dll. Please make sure that the file name is BiAutoPrint32.dll and it’s located in the sample executable file’s directory.", "Auto-print VB.NET Sample", _
                                   MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Close()
@@ -202,7 +202,7 @@ Public Class Form1
         End Try
 
         Try
-            Dim Induction As String
+            Dim installedPrinter As String
 
             ' Check the Name of The ini File 
             If IO.File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Auto-print SDK\Auto Print VB.NET Sample.ini") = True Then
@@ -213,12 +213,12 @@ Public Class Form1
 
             ' Find printer name from the ini
 
-            Dim PrinterApp As String = "Printer Settings"
-            Dim PrinterKey As String = "Printer Name"
-            Dim PrinterDefault As String = ""
+            Dim SectionName As String = "Printer Settings"
+            Dim KeyName As String = "Printer Name"
+            Dim DefaultValue As String = ""
 
-            RetChars = GetPrivateProfileString(PrinterApp, PrinterKey, _
-               PrinterDefault, RetVal, RetVal.Capacity, m_szIniFile)
+            RetChars = GetPrivateProfileString(SectionName, KeyName, _
+               DefaultValue, RetVal, RetVal.Capacity, m_szIniFile)
 
             ' if found a record for the Printer App 
             If RetChars > 0 Then
@@ -243,9 +243,9 @@ Public Class Form1
             End If
 
             For index As Integer = 0 To PrinterSettings.InstalledPrinters.Count - 1
-                Induction = PrinterSettings.InstalledPrinters(index)
-                If (BiAutoPrint.BIAPIsBlackIcePrinter(Induction)) Then
-                    printer_ComboBox.Items.Add(Induction)
+                installedPrinter = PrinterSettings.InstalledPrinters(index)
+                If (BiAutoPrint.BIAPIsBlackIcePrinter(installedPrinter)) Then
+                    printer_ComboBox.Items.Add(installedPrinter)
                 End If
             Next index
 
@@ -273,11 +273,11 @@ Public Class Form1
             End If
 
             Dim RetValLog As New System.Text.StringBuilder(259)
-            PrinterApp = "AutoPrint"
-            PrinterKey = "logfile"
-            PrinterDefault = ""
-            RetChars = GetPrivateProfileString(PrinterApp, PrinterKey, _
-                PrinterDefault, RetValLog, RetValLog.Capacity, m_szIniFile)
+            SectionName = "AutoPrint"
+            KeyName = "logfile"
+            DefaultValue = ""
+            RetChars = GetPrivateProfileString(SectionName, KeyName, _
+                DefaultValue, RetValLog, RetValLog.Capacity, m_szIniFile)
 
             ' if found a record for the Log File 
             If RetChars > 0 Then
@@ -291,11 +291,11 @@ Public Class Form1
 
             ' if found a record for the Input Directory 
             Dim RetValInput As New System.Text.StringBuilder(259)
-            PrinterApp = "AutoPrint"
-            PrinterKey = "Input Directory"
-            PrinterDefault = ""
-            RetChars = GetPrivateProfileString(PrinterApp, PrinterKey, _
-                PrinterDefault, RetValInput, RetValInput.Capacity, m_szIniFile)
+            SectionName = "AutoPrint"
+            KeyName = "Input Directory"
+            DefaultValue = ""
+            RetChars = GetPrivateProfileString(SectionName, KeyName, _
+                DefaultValue, RetValInput, RetValInput.Capacity, m_szIniFile)
 
             If RetChars > 0 Then
                 input_Dir_TextBox.Text = RetValInput.ToString.Substring(0, RetChars)
@@ -307,11 +307,11 @@ Public Class Form1
 
             ' if found a record for the Output Directory 
             Dim RetValOutput As New System.Text.StringBuilder(259)
-            PrinterApp = "AutoPrint"
-            PrinterKey = "Converted Directory"
-            PrinterDefault = ""
-            RetChars = GetPrivateProfileString(PrinterApp, PrinterKey, _
-                PrinterDefault, RetValOutput, RetValOutput.Capacity, m_szIniFile)
+            SectionName = "AutoPrint"
+            KeyName = "Converted Directory"
+            DefaultValue = ""
+            RetChars = GetPrivateProfileString(SectionName, KeyName, _
+                DefaultValue, RetValOutput, RetValOutput.Capacity, m_szIniFile)
 
             If RetChars > 0 Then
                 output_Dir_TextBox.Text = RetValOutput.ToString.Substring(0, RetChars)
@@ -322,11 +322,11 @@ Public Class Form1
             ' if found a record for the Processed Directory 
 
             Dim RetValProcessed As New System.Text.StringBuilder(259)
-            PrinterApp = "AutoPrint"
-            PrinterKey = "Processed Directory"
-            PrinterDefault = ""
-            RetChars = GetPrivateProfileString(PrinterApp, PrinterKey, _
-                PrinterDefault, RetValProcessed, RetValProcessed.Capacity, m_szIniFile)
+            SectionName = "AutoPrint"
+            KeyName = "Processed Directory"
+            DefaultValue = ""
+            RetChars = GetPrivateProfileString(SectionName, KeyName, _
+                DefaultValue, RetValProcessed, RetValProcessed.Capacity, m_szIniFile)
 
             If RetChars > 0 Then
                 proc_Dir_TextBox.Text = RetValProcessed.ToString.Substring(0, RetChars)
@@ -338,11 +338,11 @@ Public Class Form1
             ' if found a record for the Failed Directory 
 
             Dim RetValFailed As New System.Text.StringBuilder(259)
-            PrinterApp = "AutoPrint"
-            PrinterKey = "Failed Directory"
-            PrinterDefault = ""
-            RetChars = GetPrivateProfileString(PrinterApp, PrinterKey, _
-                PrinterDefault, RetValFailed, RetValFailed.Capacity, m_szIniFile)
+            SectionName = "AutoPrint"
+            KeyName = "Failed Directory"
+            DefaultValue = ""
+            RetChars = GetPrivateProfileString(SectionName, KeyName, _
+                DefaultValue, RetValFailed, RetValFailed.Capacity, m_szIniFile)
 
             If RetChars > 0 Then
                 failed_Dir_TextBox.Text = RetValFailed.ToString.Substring(0, RetChars)
@@ -355,11 +355,11 @@ Public Class Form1
             setProfileList()
             ' if found a record for the Profile 
             Dim RetValProfile As New System.Text.StringBuilder(259)
-            PrinterApp = "AutoPrint"
-            PrinterKey = "Profile"
-            PrinterDefault = ""
-            RetChars = GetPrivateProfileString(PrinterApp, PrinterKey, _
-                PrinterDefault, RetValProfile, RetValProfile.Capacity, m_szIniFile)
+            SectionName = "AutoPrint"
+            KeyName = "Profile"
+            DefaultValue = ""
+            RetChars = GetPrivateProfileString(SectionName, KeyName, _
+                DefaultValue, RetValProfile, RetValProfile.Capacity, m_szIniFile)
 
             If RetChars > 0 Then
                 ' FindStringExact picks the first item equal to the saved text, ignoring case. No
@@ -838,8 +838,8 @@ Public Class Form1
     ''' the log file currently in use.
     ''' </summary>
     Private Function CheckAccesRules(szPath As String) As Boolean
-        Dim canRead = False
-        Dim canWriteDelete = False
+        Dim canWrite = False
+        Dim writeDenied = False
         Try
             ' Throws for a missing folder or an unreadable ACL. The catch below then reports the
             ' folder as inaccessible.
@@ -861,15 +861,15 @@ Public Class Form1
             For Each rule As System.Security.AccessControl.FileSystemAccessRule In rules
                 ' A rule counts only when it carries every bit of the mask. A rule holding just
                 ' some of those bits is ignored.
-                If (rule.FileSystemRights And 278) = 278 Then
+                If (rule.FileSystemRights And FileSystemRights.Write) = FileSystemRights.Write Then
 
                     If rule.AccessControlType = AccessControlType.Allow Then
 
-                        canRead = True
+                        canWrite = True
 
                     ElseIf rule.AccessControlType = AccessControlType.Deny Then
 
-                        canWriteDelete = True
+                        writeDenied = True
 
                     End If
 
@@ -878,7 +878,7 @@ Public Class Form1
 
             ' The pass fails when no qualifying Allow rule exists, or when any qualifying Deny
             ' rule exists. A Deny rule wins whatever order the rules come in.
-            If Not canRead OrElse canWriteDelete Then
+            If Not canWrite OrElse writeDenied Then
 
                 MessageBox.Show("The specified directory " + szPath + "\ is not accessible for this user. Please contact the system administrator.", "Auto-print C# Sample - Inaccessible folder.", MessageBoxButtons.OK, _
                       MessageBoxIcon.Exclamation)
@@ -887,8 +887,8 @@ Public Class Form1
             End If
             ' A second pass with a different mask. The folder is accepted only when both passes
             ' succeed.
-            Dim canRead2 = False
-            Dim canWriteDelete2 = False
+            Dim canRead = False
+            Dim readDenied = False
             Dim directorySecurity2 = StandIns.DirectoryAccess.GetAccessControl(szPath)
 
             ' get access rules where the identity being specified is of type SecurityIdentifier
@@ -903,20 +903,20 @@ Public Class Form1
                 Return False
             End If
             For Each rule As System.Security.AccessControl.FileSystemAccessRule In rules2
-                If (rule.FileSystemRights And 131209) = 131209 Then
+                If (rule.FileSystemRights And FileSystemRights.Read) = FileSystemRights.Read Then
                     If rule.AccessControlType = AccessControlType.Allow Then
 
-                        canRead2 = True
+                        canRead = True
 
                     ElseIf rule.AccessControlType = AccessControlType.Deny Then
 
-                        canWriteDelete2 = True
+                        readDenied = True
 
                     End If
 
                 End If
             Next
-            If Not canRead2 OrElse canWriteDelete2 Then
+            If Not canRead OrElse readDenied Then
 
                 MessageBox.Show("The specified directory " + szPath + "\ is not accessible for this user. Please contact the system administrator.", "Auto-print VB.NET Sample - Inaccessible folder.", MessageBoxButtons.OK, _
                       MessageBoxIcon.Exclamation)
@@ -1102,7 +1102,7 @@ Public Class Form1
 
     Private Sub Form1_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Try
-            If inicializeOk = True Then
+            If initializeOk = True Then
                 ' The folder is created first so the ini file can be written in it.
                 If Not System.IO.Directory.Exists(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Auto-print SDK") Then
                     IO.Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Auto-print SDK")
@@ -1111,44 +1111,44 @@ Public Class Form1
 
                 ' save the Printer Name to ini
 
-                Dim PrinterApp As String = "Printer Settings"
-                Dim PrinterKey As String = "Printer Name"
+                Dim SectionName As String = "Printer Settings"
+                Dim KeyName As String = "Printer Name"
                 ' Every setting is written on each close, so the next Load reads back exactly what
                 ' the form showed.
-                WritePrivateProfileString(PrinterApp, PrinterKey, _
+                WritePrivateProfileString(SectionName, KeyName, _
                   printer_ComboBox.Text, m_szIniFile)
 
                 'Savelogfile
-                PrinterApp = "AutoPrint"
-                PrinterKey = "logfile"
-                WritePrivateProfileString(PrinterApp, PrinterKey, _
+                SectionName = "AutoPrint"
+                KeyName = "logfile"
+                WritePrivateProfileString(SectionName, KeyName, _
                   log_File_TextBox.Text, m_szIniFile)
 
                 'Save Input Directory
-                PrinterApp = "AutoPrint"
-                PrinterKey = "Input Directory"
-                WritePrivateProfileString(PrinterApp, PrinterKey, _
+                SectionName = "AutoPrint"
+                KeyName = "Input Directory"
+                WritePrivateProfileString(SectionName, KeyName, _
                   input_Dir_TextBox.Text, m_szIniFile)
 
 
-                PrinterApp = "AutoPrint"
-                PrinterKey = "Converted Directory"
-                WritePrivateProfileString(PrinterApp, PrinterKey, _
+                SectionName = "AutoPrint"
+                KeyName = "Converted Directory"
+                WritePrivateProfileString(SectionName, KeyName, _
                   output_Dir_TextBox.Text, m_szIniFile)
 
-                PrinterApp = "AutoPrint"
-                PrinterKey = "Processed Directory"
-                WritePrivateProfileString(PrinterApp, PrinterKey, _
+                SectionName = "AutoPrint"
+                KeyName = "Processed Directory"
+                WritePrivateProfileString(SectionName, KeyName, _
                   proc_Dir_TextBox.Text, m_szIniFile)
 
-                PrinterApp = "AutoPrint"
-                PrinterKey = "Failed Directory"
-                WritePrivateProfileString(PrinterApp, PrinterKey, _
+                SectionName = "AutoPrint"
+                KeyName = "Failed Directory"
+                WritePrivateProfileString(SectionName, KeyName, _
                   failed_Dir_TextBox.Text, m_szIniFile)
 
-                PrinterApp = "AutoPrint"
-                PrinterKey = "Profile"
-                WritePrivateProfileString(PrinterApp, PrinterKey, _
+                SectionName = "AutoPrint"
+                KeyName = "Profile"
+                WritePrivateProfileString(SectionName, KeyName, _
                   profile_ComboBox.Text, m_szIniFile)
 
                 ' This only signals the worker when the Stop button is still enabled. The wait
