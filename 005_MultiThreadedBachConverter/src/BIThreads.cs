@@ -101,7 +101,7 @@ namespace Multi_Threaded_Bach_Converter
 
         #endregion
 
-        #region Public functions (used in this file or elswhere)
+        #region Public functions (used in this file or elsewhere)
 
         [DllImport("BiAutoPrint32.dll", EntryPoint = "BIAPStartPrintingExW", CharSet=CharSet.Unicode)]
         static extern bool BIAPStartPrintingEx(
@@ -157,7 +157,7 @@ namespace Multi_Threaded_Bach_Converter
         static extern bool CreateProfile(
             string printerName,
             string profileName,
-            string descripton,
+            string description,
             IntPtr lDevmode);
 
         [DllImport("BlackIceDEVMODE.dll", CharSet=CharSet.Unicode)]
@@ -230,7 +230,7 @@ namespace Multi_Threaded_Bach_Converter
                     // since then. A missing file is only logged and is not counted as failed.
                     if (File.Exists(sFile))
                     {
-                        frame.updateTable2(thID, thConvCount,
+                        frame.updateTable(thID, thConvCount,
                             thFailedCount, thStatus,
                             "" + thPrinter + ": Printing was started, " + sFile);
 
@@ -301,13 +301,13 @@ namespace Multi_Threaded_Bach_Converter
                             ConvertSuccess = true;
                             if (output != string.Empty)
                             {
-                                frame.updateTable2(thID, thConvCount,
+                                frame.updateTable(thID, thConvCount,
                                 thFailedCount, thStatus,
                                 "" + thPrinter + ": Printing was successful. Output file: " + output);
                             }
                             else
                             {
-                                frame.updateTable2(thID, thConvCount,
+                                frame.updateTable(thID, thConvCount,
                                 thFailedCount, thStatus,
                                 "" + thPrinter + ": Printing was successful. Input file: " + sFile);
                             }
@@ -315,7 +315,7 @@ namespace Multi_Threaded_Bach_Converter
                         else
                         {
                             ConvertSuccess = false;
-                            frame.updateTable2(thID, thConvCount,
+                            frame.updateTable(thID, thConvCount,
                                 thFailedCount, thStatus,
                                 "" + thPrinter + ": Error printing: " + sFile + ": " + BIAPGetLastError().ToString() + ": " + BIAPGetErrorString(BIAPGetLastError()));
                             // Error code 57 stops the whole worker after this file is moved, not
@@ -331,7 +331,7 @@ namespace Multi_Threaded_Bach_Converter
                         // starts.
                         if (!BIAPEndPrinting())
                         {
-                            frame.updateTable2(thID, thConvCount,
+                            frame.updateTable(thID, thConvCount,
                                 thFailedCount, thStatus,
                                 "" + thPrinter + ": Error end printing: " + sFile + ": " + BIAPGetLastError().ToString() + ": " + BIAPGetErrorString(BIAPGetLastError()));
                         }
@@ -362,7 +362,7 @@ namespace Multi_Threaded_Bach_Converter
                                     iteration_count++;
                                     if (iteration_count > 10)
                                     {
-                                        frame.updateTable2(thID, thConvCount,
+                                        frame.updateTable(thID, thConvCount,
                                             thFailedCount, thStatus,
                                             "" + thPrinter + ": Error: Could not move the locked file: " + sFile);
                                         thConvCount++;
@@ -373,7 +373,7 @@ namespace Multi_Threaded_Bach_Converter
                                 {
                                     applyProfileName(true);
                                     this.thStatus = "Stopped";
-                                    frame.updateTable2(this.thID, thConvCount, thFailedCount, this.thStatus,
+                                    frame.updateTable(this.thID, thConvCount, thFailedCount, this.thStatus,
                                         "" + thPrinter + ": Error printing: The " + thProc + "\\ is not accessible for this user. Please contact the system administrator.");
 
                                     BIAPUnInitialize();
@@ -404,7 +404,7 @@ namespace Multi_Threaded_Bach_Converter
                                     iteration_count++;
                                     if (iteration_count > 10)
                                     {
-                                        frame.updateTable2(thID, thConvCount,
+                                        frame.updateTable(thID, thConvCount,
                                             thFailedCount, thStatus,
                                             "" + thPrinter + ": Error: Could not move the locked file: " + sFile);
                                         thFailedCount++;
@@ -415,7 +415,7 @@ namespace Multi_Threaded_Bach_Converter
                                 {
                                     applyProfileName(true);
                                     this.thStatus = "Stopped";
-                                    frame.updateTable2(this.thID, thConvCount, thFailedCount, this.thStatus,
+                                    frame.updateTable(this.thID, thConvCount, thFailedCount, this.thStatus,
                                         "" + thPrinter + ": Error printing: The " + thFailed + "\\ is not accessible for this user. Please contact the system administrator.");
 
                                     BIAPUnInitialize();
@@ -430,7 +430,7 @@ namespace Multi_Threaded_Bach_Converter
                         {
                             applyProfileName(true);
                             this.thStatus = "Stopped";
-                            frame.updateTable2(this.thID, thConvCount, thFailedCount, this.thStatus,
+                            frame.updateTable(this.thID, thConvCount, thFailedCount, this.thStatus,
                                 "" + thPrinter + ": Printing finished");
 
                             BIAPUnInitialize();
@@ -438,7 +438,7 @@ namespace Multi_Threaded_Bach_Converter
                         }
                         else
                         {
-                            frame.updateTable2(this.thID, thConvCount,
+                            frame.updateTable(this.thID, thConvCount,
                                 thFailedCount, this.thStatus,
                                 string.Empty);
                         }
@@ -455,7 +455,7 @@ namespace Multi_Threaded_Bach_Converter
             }
 
             this.thStatus = "Stopped";
-            frame.updateTable2(this.thID, thConvCount, thFailedCount, this.thStatus,
+            frame.updateTable(this.thID, thConvCount, thFailedCount, this.thStatus,
                                 "" + thPrinter + ": Finished printing");
 
             BIAPUnInitialize();
@@ -552,7 +552,7 @@ namespace Multi_Threaded_Bach_Converter
                 {
                     DirectoryInfo di = Directory.CreateDirectory(szProcDir);
                     szProcDir = di.FullName;
-                    frame.updateTable2(this.thID, thConvCount,
+                    frame.updateTable(this.thID, thConvCount,
                                 thFailedCount, this.thStatus,
                                 "" + thPrinter + ": Successfully created Processed Directory: " + szProcDir + "\\");
                     return true;
@@ -563,7 +563,7 @@ namespace Multi_Threaded_Bach_Converter
                         "Multi-Threaded Converter C# Sample",
                         MessageBoxButtons.OK,
                         MessageBoxIcon.Error);
-                    frame.updateTable2(this.thID, thConvCount,
+                    frame.updateTable(this.thID, thConvCount,
                                 thFailedCount, this.thStatus,
                                 "" + thPrinter + ": Created Processed Directory exception: " + e.Message);
                     return false;
@@ -583,7 +583,7 @@ namespace Multi_Threaded_Bach_Converter
                 {
                     DirectoryInfo di = Directory.CreateDirectory(szFailedDir);
                     szFailedDir = di.FullName;
-                    frame.updateTable2(this.thID, thConvCount,
+                    frame.updateTable(this.thID, thConvCount,
                                 thFailedCount, this.thStatus,
                                 "" + thPrinter + ": Successfully created Failed Directory: " + szFailedDir + "\\");
                     return true;
@@ -594,7 +594,7 @@ namespace Multi_Threaded_Bach_Converter
                         "Multi-Threaded Converter C# Sample",
                         MessageBoxButtons.OK,
                         MessageBoxIcon.Error);
-                    frame.updateTable2(this.thID, thConvCount,
+                    frame.updateTable(this.thID, thConvCount,
                                 thFailedCount, this.thStatus,
                                 "" + thPrinter + ": Created Failed Directory exception: " + e.Message);
                     return false;
@@ -630,7 +630,7 @@ namespace Multi_Threaded_Bach_Converter
                         MessageBoxIcon.Warning);
                 applyProfileName(true);
                 this.thStatus = "Stopped";
-                frame.updateTable2(this.thID, thConvCount, thFailedCount, this.thStatus,
+                frame.updateTable(this.thID, thConvCount, thFailedCount, this.thStatus,
                         "" + thPrinter + ": Error: Get file generation method: " + e.Message);
                 BIAPUnInitialize();
                 return false;
@@ -658,7 +658,7 @@ namespace Multi_Threaded_Bach_Converter
                         MessageBoxIcon.Warning);
                 applyProfileName(true);
                 this.thStatus = "Stopped";
-                frame.updateTable2(this.thID, thConvCount, thFailedCount, this.thStatus,
+                frame.updateTable(this.thID, thConvCount, thFailedCount, this.thStatus,
                         "" + thPrinter + ": Error: Get file generation method: " + e.Message);
                 BIAPUnInitialize();
                 return -1;
@@ -685,7 +685,7 @@ namespace Multi_Threaded_Bach_Converter
                         MessageBoxIcon.Warning);
                 applyProfileName(true);
                 this.thStatus = "Stopped";
-                frame.updateTable2(this.thID, thConvCount, thFailedCount, this.thStatus,
+                frame.updateTable(this.thID, thConvCount, thFailedCount, this.thStatus,
                         "" + thPrinter + ": Error: Get Image FileName: " + e.Message);
                 BIAPUnInitialize();
                 return "";
@@ -712,12 +712,12 @@ namespace Multi_Threaded_Bach_Converter
                         MessageBoxIcon.Warning);
                 applyProfileName(true);
                 this.thStatus = "Stopped";
-                frame.updateTable2(this.thID, thConvCount, thFailedCount, this.thStatus,
+                frame.updateTable(this.thID, thConvCount, thFailedCount, this.thStatus,
                         "" + thPrinter + ": Error: Get Image FileName: " + e.Message);
                 BIAPUnInitialize();
                 return "";
             }
         }
-        #endregion // Public functions (used in this file or elswhere)
+        #endregion // Public functions (used in this file or elsewhere)
     }
 }

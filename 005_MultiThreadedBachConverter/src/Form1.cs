@@ -33,7 +33,7 @@ namespace Multi_Threaded_Bach_Converter
         private String szLogFile = String.Empty;
         private String szInputDir = String.Empty;
         private String szProfileName = String.Empty;
-        private Boolean inicializeOk = true;
+        private Boolean initializeOk = true;
 
         //PRINTERBUFFER
         const int PRINTERBUFFER = 259;
@@ -104,8 +104,8 @@ namespace Multi_Threaded_Bach_Converter
                     + ": " + BIAPGetErrorString(BIAPGetLastError());
 
                     MessageBox.Show("Error initializing: " + resultError1, "Multi-Threaded Converter C# Sample", MessageBoxButtons.OK, MessageBoxIcon.Error);
-                    // Clearing inicializeOk makes Form1_FormClosing skip saving.
-                    inicializeOk = false;
+                    // Clearing initializeOk makes Form1_FormClosing skip saving.
+                    initializeOk = false;
                     this.Close();
                     return;
                 }
@@ -113,7 +113,7 @@ namespace Multi_Threaded_Bach_Converter
             catch
             {
                 MessageBox.Show("The sample cannot find the BiAutoPrint32.dll. Please make sure that the file name is BiAutoPrint64.dll and it’s located in the sample executable file’s directory.", "Multi-Threaded Converter C# Sample", MessageBoxButtons.OK, MessageBoxIcon.Error);
-                inicializeOk = false;
+                initializeOk = false;
                 this.Close();
                 return;
             }
@@ -374,7 +374,7 @@ namespace Multi_Threaded_Bach_Converter
                         switch (e.RowIndex)
                         {
                             // Only the flag and the cell change here. The cell stays Stopping
-                            // until updateTable2 writes another status for this row.
+                            // until updateTable writes another status for this row.
                             case 0: BIThread1.thStatus = "Stopping";
                                 listThread.Rows[0].Cells[9].Value = "Stopping";
                                 break;
@@ -908,13 +908,13 @@ namespace Multi_Threaded_Bach_Converter
         /// caller until it finishes. An empty log leaves both the screen and the file untouched,
         /// but the counts and the status are still updated.
         /// </summary>
-        public void updateTable2(int rowID, int convComp, int convFailed, string status, string log)
+        public void updateTable(int rowID, int convComp, int convFailed, string status, string log)
         {
             string dt = DateTime.Now.ToString("MM/dd/yy HH:mm:ss") + ", ";
             if (listThread.InvokeRequired)
                     listThread.Invoke((MethodInvoker)delegate
             {
-                updateTable2(rowID, convComp, convFailed, status, log);
+                updateTable(rowID, convComp, convFailed, status, log);
             });
             else
             {
@@ -965,7 +965,7 @@ namespace Multi_Threaded_Bach_Converter
 
         /// <summary>
         /// Every message goes to the screen, and also to szLogFile when that is not empty; unlike
-        /// updateTable2, an empty message is still written. From another thread the call is
+        /// updateTable, an empty message is still written. From another thread the call is
         /// marshaled through Invoke, and the result of the UI-thread call is dropped, so only
         /// UI-thread callers see a file write failure as false.
         /// </summary>
@@ -1016,7 +1016,7 @@ namespace Multi_Threaded_Bach_Converter
             {
                 // This is skipped when the library failed to initialize, so a failed start leaves
                 // the stored settings untouched.
-                if (inicializeOk == true)
+                if (initializeOk == true)
                 {
                     if (!Directory.Exists(System.Environment.GetFolderPath(
                         System.Environment.SpecialFolder.ApplicationData) + "\\Auto-print SDK") == true)
@@ -1062,7 +1062,7 @@ namespace Multi_Threaded_Bach_Converter
                         BIThread1.thStatus = "Stopping";
                         listThread.Rows[0].Cells[9].Value = "Stopping";
                         // Application.DoEvents keeps the UI message loop running during the wait.
-                        // A worker that reports through updateTable2 or createLogFile blocks in
+                        // A worker that reports through updateTable or createLogFile blocks in
                         // Control.Invoke until the UI thread runs that call, so a wait that pumps
                         // no messages would never see the thread end. The loop ends only when
                         // runThread has returned.
@@ -1103,27 +1103,27 @@ namespace Multi_Threaded_Bach_Converter
 
         private void log_File_Button_Click(object sender, EventArgs e)
         {
-            SaveFileDialog c = new SaveFileDialog();
+            SaveFileDialog dialog = new SaveFileDialog();
             // GetDirectoryName throws on empty text or invalid path characters. The dialog then
             // opens with its own defaults.
             try
             {
-                c.Filter = "Log Files (*.txt)|*.txt";
-                c.DefaultExt = "txt";
-                c.InitialDirectory = Path.GetDirectoryName(
+                dialog.Filter = "Log Files (*.txt)|*.txt";
+                dialog.DefaultExt = "txt";
+                dialog.InitialDirectory = Path.GetDirectoryName(
                     log_File_TextBox.Text);
-                c.FileName = Path.GetFileName(
+                dialog.FileName = Path.GetFileName(
                     log_File_TextBox.Text);
-                c.RestoreDirectory = true;
+                dialog.RestoreDirectory = true;
             }
             catch { }
 
             // The chosen path is used as is, with no << >> or environment expansion. It takes
             // effect for workers started afterwards.
-            if (c.ShowDialog() == DialogResult.OK && 
-                CheckAccesRules(Path.GetDirectoryName(c.FileName)) == true)
+            if (dialog.ShowDialog() == DialogResult.OK && 
+                CheckAccesRules(Path.GetDirectoryName(dialog.FileName)) == true)
             {
-                log_File_TextBox.Text = c.FileName;
+                log_File_TextBox.Text = dialog.FileName;
                 szLogDir = Path.GetDirectoryName(log_File_TextBox.Text);
                 szLogFile = log_File_TextBox.Text;
             }

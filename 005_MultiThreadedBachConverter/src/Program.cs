@@ -20,12 +20,12 @@ namespace Multi_Threaded_Bach_Converter
             {
                 // Determine that only one instance of this sample is running.
                 // (Can run two or more instances if they are in different sessions/consoles.)
-                bool existingMutex;
+                bool createdNew;
                 // The out value is true only when this call created the mutex. A name without a
                 // "Global\" prefix is per session, which is why other sessions can run their own
                 // copy.
-                System.Threading.Mutex instanceCheckMutex = new System.Threading.Mutex(false, "MULTI_THREAD_C_SHARP_MUTEX", out existingMutex);
-                if (!existingMutex)
+                System.Threading.Mutex instanceCheckMutex = new System.Threading.Mutex(false, "MULTI_THREAD_C_SHARP_MUTEX", out createdNew);
+                if (!createdNew)
                 {
                     MessageBox.Show("The Multi-Threaded Converter C# Sample is already running.", "Multi-Threaded Converter C# Sample", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                     return;
