@@ -239,7 +239,7 @@ namespace AutoPrintService
             watcher = new FileSystemWatcher();
 
             watcher.Filter = "*.*";
-            watcher.Path = monDir.ToString();
+            watcher.Path = monDir;
 
             watcher.NotifyFilter = (NotifyFilters.FileName | NotifyFilters.LastWrite | NotifyFilters.LastAccess);
 
@@ -325,7 +325,7 @@ namespace AutoPrintService
                 }
                 catch (Exception x)
                 {
-                    createLogFile("Error: " + x.Message.ToString());
+                    createLogFile("Error: " + x.Message);
                 }
             }
 
@@ -957,10 +957,8 @@ namespace AutoPrintService
         private bool CheckAccesRules(string szPath)
         {
  
-            bool bRet1 = false;
-            bool bRet2 = false;
-        
-            bool rtn;
+            bool writeAllowed = false;
+            bool writeDenied = false;
  
             try
             {
@@ -968,16 +966,14 @@ namespace AutoPrintService
                 DirectorySecurity Sec = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (Sec == null)
                 {
-                    rtn = false;
-                    return rtn;
+                    return false;
                 }
                 // Get the collection of authorization rules that apply to
                 // the current directory, including inherited rules
                 AuthorizationRuleCollection Rules = Sec.GetAccessRules(true, true, typeof(SecurityIdentifier));
                 if (Rules == null)
                 {
-                    rtn = false;
-                    return rtn;
+                    return false;
                 }
  
                 // A single matching Deny rule fails the check even when Allow rules exist.
@@ -989,70 +985,65 @@ namespace AutoPrintService
                     {
                         if (Rule.AccessControlType == AccessControlType.Allow)
                         {
-                            bRet1 = true;  //allowed
+                            writeAllowed = true;  //allowed
                         }
                         else if (Rule.AccessControlType == AccessControlType.Deny)
                         {
-                            bRet2 = true;  //denied
+                            writeDenied = true;  //denied
                         }
                     }
                 }
                 //deny heeft priority
-                if (!bRet1 || bRet2)
+                if (!writeAllowed || writeDenied)
                 {
                     //user can't write or is denied write
                     MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
                     createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
-                    rtn = false;
-                    return rtn;
+                    return false;
                 }
                 else
                 {
                     // The ACL is read again, and this pass checks the Read bits with the same
                     // Allow/Deny rule.
-                    bool bRet3 = false;
-                    bool bRet4 = false;
+                    bool readAllowed = false;
+                    bool readDenied = false;
                     //get new
-                    DirectorySecurity WriteSec = StandIns.DirectoryAccess.GetAccessControl(szPath);
-                    if (WriteSec == null)
+                    DirectorySecurity ReadSec = StandIns.DirectoryAccess.GetAccessControl(szPath);
+                    if (ReadSec == null)
                     {
-                        rtn = false;
-                        return rtn;
+                        return false;
                     }
-                    AuthorizationRuleCollection WriteRules = WriteSec.GetAccessRules(true, true, typeof(SecurityIdentifier));
-                    if (WriteRules == null)
+                    AuthorizationRuleCollection ReadRules = ReadSec.GetAccessRules(true, true, typeof(SecurityIdentifier));
+                    if (ReadRules == null)
                     {
-                        rtn = false;
-                        return rtn;
+                        return false;
                     }
  
-                    foreach (FileSystemAccessRule WriteRule in WriteRules)
+                    foreach (FileSystemAccessRule ReadRule in ReadRules)
                     {
-                        if ((FileSystemRights.Read & WriteRule.FileSystemRights) == FileSystemRights.Read)
+                        if ((FileSystemRights.Read & ReadRule.FileSystemRights) == FileSystemRights.Read)
                         {
-                            if (WriteRule.AccessControlType == AccessControlType.Allow)
+                            if (ReadRule.AccessControlType == AccessControlType.Allow)
                             {
-                                bRet3 = true;  //allowed
+                                readAllowed = true;  //allowed
                             }
-                            else if (WriteRule.AccessControlType == AccessControlType.Deny)
+                            else if (ReadRule.AccessControlType == AccessControlType.Deny)
                             {
-                                bRet4 = true;  //denied
+                                readDenied = true;  //denied
                             }
                         }
                     }
                     //deny heeft priority
-                    if (!bRet3 || bRet4)
+                    if (!readAllowed || readDenied)
                     {
                         //use can't read or is denied read
                         MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
                         createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
-                        rtn = false;
-                        return rtn;
+                        return false;
                     }
                     else
                     {
-                        rtn = true;
-                        return rtn;
+                        return true;
                     }
                 }
             }
@@ -1060,8 +1051,7 @@ namespace AutoPrintService
             {
                 MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), EventLogEntryType.Error);
                 createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
-                rtn = false;
-                return rtn;
+                return false;
             }
         }
 
