@@ -133,21 +133,21 @@ namespace AutoPrintService
         /// </summary>
         public static bool QueryServiceStatus(IntPtr hService, out SERVICE_STATUS lpServiceStatus)
         {
-            IntPtr lpInputStr = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(SERVICE_STATUS)));
-            bool ret = QueryServiceStatus(hService, lpInputStr);
-            lpServiceStatus = (SERVICE_STATUS)Marshal.PtrToStructure(lpInputStr, typeof(SERVICE_STATUS));
-            Marshal.FreeHGlobal(lpInputStr);
+            IntPtr statusBuffer = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(SERVICE_STATUS)));
+            bool ret = QueryServiceStatus(hService, statusBuffer);
+            lpServiceStatus = (SERVICE_STATUS)Marshal.PtrToStructure(statusBuffer, typeof(SERVICE_STATUS));
+            Marshal.FreeHGlobal(statusBuffer);
 
             return ret;
         }
         public static bool SetServiceStatus(IntPtr hServiceStatus, SERVICE_STATUS lpServiceStatus)
         {
-            IntPtr lpInputStr = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(SERVICE_STATUS)));
+            IntPtr statusBuffer = Marshal.AllocHGlobal(Marshal.SizeOf(typeof(SERVICE_STATUS)));
             // fDeleteOld is false because the buffer is freshly allocated and the struct has no
             // reference fields to release.
-            Marshal.StructureToPtr(lpServiceStatus, lpInputStr, false);
-            bool ret = SetServiceStatus(hServiceStatus, lpInputStr);
-            Marshal.FreeHGlobal(lpInputStr);
+            Marshal.StructureToPtr(lpServiceStatus, statusBuffer, false);
+            bool ret = SetServiceStatus(hServiceStatus, statusBuffer);
+            Marshal.FreeHGlobal(statusBuffer);
 
             return ret;
         }
@@ -250,7 +250,7 @@ namespace AutoPrintService
             // notifications.
             watcher.InternalBufferSize = 1048576;
             watcher.Filter = "*.*";
-            watcher.Path = monDir.ToString();
+            watcher.Path = monDir;
             watcher.NotifyFilter = NotifyFilters.LastAccess | NotifyFilters.LastWrite
                                                             | NotifyFilters.FileName;
             // Only Created is handled. The LastWrite and LastAccess filters raise Changed events
@@ -306,8 +306,8 @@ namespace AutoPrintService
                             // startup, so once every configured printer has been handed out, later
                             // files move on only if something else re-adds an entry or a stop is
                             // requested.
-                            bool havePrinter = true;
-                            while (havePrinter)
+                            bool waitingForPrinter = true;
+                            while (waitingForPrinter)
                             {
                                 lock (printers)
                                 {
@@ -354,7 +354,7 @@ namespace AutoPrintService
                                             printers.RemoveAt(0);
                                         }
                                         runPrint.Start();
-                                        havePrinter = false;
+                                        waitingForPrinter = false;
                                         break;
                                     }
                                 }
@@ -367,7 +367,7 @@ namespace AutoPrintService
                 {
                     // Errors are logged and polling continues. Files of a batch that fails here
                     // have already left tempFileList and are not retried.
-                    createLogFile("Error: " + ex.Message.ToString());
+                    createLogFile("Error: " + ex.Message);
                 }
             }
 
@@ -385,17 +385,17 @@ namespace AutoPrintService
                     if (!e.Name.StartsWith("~"))
                     {
                         //checks if filenames inside the tempFileList and in the filePath list contain the newly created file
-                        bool exists = false;
+                        bool isNew = false;
                         lock (tempFileList)
                         {
-                            // Despite its name, exists is true only when the path is in neither
+                            // isNew is true only when the path is in neither
                             // the pending list nor the batch being printed, and only then is the
                             // path queued. The comparison is ordinal and case-sensitive, so the
                             // same file seen with a different letter case counts as new.
-                            exists = !ContainsLoop(tempFileList, e.FullPath) && !ContainsLoop(filePath, e.FullPath);
+                            isNew = !ContainsLoop(tempFileList, e.FullPath) && !ContainsLoop(filePath, e.FullPath);
                         }
                         // A file that is gone before it can be read is not queued.
-                        if (exists == true && CheckFileHasCopied(e.FullPath))
+                        if (isNew == true && CheckFileHasCopied(e.FullPath))
                         {
                             lock (tempFileList)
                             {
@@ -430,16 +430,16 @@ namespace AutoPrintService
         {
             try
             {  
-                string indicator = DateTime.Now.ToString("MM/dd/yy HH:mm:ss") + ", ";
+                string date = DateTime.Now.ToString("MM/dd/yy HH:mm:ss") + ", ";
                 // Until CheckStartCondition has set logFile, File.Exists(null) is false and the
                 // write throws, so the message goes to the event log instead.
                 if (!File.Exists(logFile))
                 {
-                    File.WriteAllText(logFile, indicator + log + Environment.NewLine);
+                    File.WriteAllText(logFile, date + log + Environment.NewLine);
                 }
                 else
                 {
-                    File.AppendAllText(logFile, indicator + log + Environment.NewLine);
+                    File.AppendAllText(logFile, date + log + Environment.NewLine);
                 }
             }
             catch (Exception ex)
@@ -518,11 +518,10 @@ namespace AutoPrintService
                 return false;
             }
 
-            uint returnValue = 0;
             // A missing key counts as one printer. Names are then read as Printer Name 1 up to
             // Printer Name N.
-            returnValue = GetPrivateProfileInt("Printer Settings", "Number of Printers", 1, sIniFile);
-            if (!AddPrinter(sIniFile, returnValue))
+            uint printerCount = GetPrivateProfileInt("Printer Settings", "Number of Printers", 1, sIniFile);
+            if (!AddPrinter(sIniFile, printerCount))
             {
                 BIAPUnInitialize();
                 return false;
@@ -533,9 +532,9 @@ namespace AutoPrintService
             StringBuilder monDirectory = new StringBuilder(256);
             StringBuilder procDirectory = new StringBuilder(256);
             StringBuilder failedDirectory = new StringBuilder(256);
-            StringBuilder convertedDirectpry = new StringBuilder(256);
-            StringBuilder profileLabel = new StringBuilder(256);
-            StringBuilder startupDelayLabel = new StringBuilder(256);
+            StringBuilder convertedDirectory = new StringBuilder(256);
+            StringBuilder profileValue = new StringBuilder(256);
+            StringBuilder startupDelayValue = new StringBuilder(256);
             GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Monitored Directory", "", monDirectory, 256, sIniFile);
             monDir = monDirectory.ToString(); 
             if (monDir.Length < 1)
@@ -618,8 +617,8 @@ namespace AutoPrintService
             MakeLogEntry(String.Format("{0}", "Failed Directory: " + failedDir), System.Diagnostics.EventLogEntryType.Information);
 
 
-            GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Converted Directory", "", convertedDirectpry, 256, sIniFile);
-            convDir = convertedDirectpry.ToString();
+            GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Converted Directory", "", convertedDirectory, 256, sIniFile);
+            convDir = convertedDirectory.ToString();
             if (convDir.Length < 1)
             {
                 MakeLogEntry(String.Format("{0}", "Error reading Converted Directory from " + sIniFile), System.Diagnostics.EventLogEntryType.Error);
@@ -646,9 +645,9 @@ namespace AutoPrintService
             createLogFile("Converted Directory: " + convDir);
 
 
-            GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Profile", "", profileLabel, 256, sIniFile);
+            GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Profile", "", profileValue, 256, sIniFile);
             // The value is trimmed, so one made only of spaces means no profile.
-            profileName = profileLabel.ToString().Trim();
+            profileName = profileValue.ToString().Trim();
             if (profileName.Length < 1)
             {
                 MakeLogEntry(String.Format("Profile: Using current printer settings."), System.Diagnostics.EventLogEntryType.Information);
@@ -693,12 +692,12 @@ namespace AutoPrintService
                 }
             }
 
-            GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Startup Delay", "", startupDelayLabel, 256, sIniFile);
+            GetPrivateProfileString("AutoPrint Multi-Threaded Service", "Startup Delay", "", startupDelayValue, 256, sIniFile);
             int sValue;
             // The delay is in seconds. A missing or non-numeric value gives 1 second, and a
             // negative one gives none because the loop then does not run. Example: Startup
             // Delay=30 waits 30 s before the spooler check.
-            if (int.TryParse(startupDelayLabel.ToString(), out sValue))
+            if (int.TryParse(startupDelayValue.ToString(), out sValue))
             {
                 startupDelay = sValue;
             }
@@ -845,7 +844,7 @@ namespace AutoPrintService
             // Profile names are compared exactly and case-sensitively. The DEVMODE handle is
             // released on both return paths. If GetNumberOfProfiles fails, the count stays 0 and
             // the result is false.
-            IntPtr loadBlackIceDEVMODE = LoadBlackIceDEVMODE(sPrinter);
+            IntPtr hDevmode = LoadBlackIceDEVMODE(sPrinter);
             GetNumberOfProfiles(sPrinter, ref profileNumber);
             for (uint k = 0; k < profileNumber; k++)
             {
@@ -854,11 +853,11 @@ namespace AutoPrintService
                 GetProfileName(sPrinter, k, sbProfileName, ref size);
                 if (sbProfileName.ToString().Equals(profile))
                 {
-                    ReleaseBlackIceDEVMODE(loadBlackIceDEVMODE);
+                    ReleaseBlackIceDEVMODE(hDevmode);
                     return true;
                 }
             }
-            ReleaseBlackIceDEVMODE(loadBlackIceDEVMODE);
+            ReleaseBlackIceDEVMODE(hDevmode);
             return false;
         }
 
@@ -871,8 +870,8 @@ namespace AutoPrintService
         /// </summary>
         private bool CheckAccesRules(string szPath)
         {
-            bool bAccess = false;
-            bool bDeny = false;
+            bool writeAllowed = false;
+            bool writeDenied = false;
             try
             {
                 DirectorySecurity sec = StandIns.DirectoryAccess.GetAccessControl(szPath);
@@ -883,22 +882,22 @@ namespace AutoPrintService
                     return false;
                 foreach (FileSystemAccessRule ace in acl1)
                 {
-                    if((int)(ace.FileSystemRights & FileSystemRights.Write) == (int)FileSystemRights.Write)
+                    if((ace.FileSystemRights & FileSystemRights.Write) == FileSystemRights.Write)
                     {
-                        if ((int)(ace.AccessControlType) == (int)(AccessControlType.Allow))
-                            bAccess = true;
+                        if (ace.AccessControlType == AccessControlType.Allow)
+                            writeAllowed = true;
                         else if (ace.AccessControlType == AccessControlType.Deny)
-                            bDeny = true;
+                            writeDenied = true;
                     }
                 }
-                if (bAccess == false || bDeny == true)
+                if (writeAllowed == false || writeDenied == true)
                 {
                     MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");
                     return false;
                 }
-                bool bAccess2 = false;
-                bool bDeny2 = false;
+                bool readAllowed = false;
+                bool readDenied = false;
                 DirectorySecurity sec2 = StandIns.DirectoryAccess.GetAccessControl(szPath);
                 if (sec2 == null)
                     return false;
@@ -907,15 +906,15 @@ namespace AutoPrintService
                     return false;
                 foreach (FileSystemAccessRule ace2 in acl2)
                 {
-                    if ((int)(ace2.FileSystemRights & FileSystemRights.Read) == (int)FileSystemRights.Read)
+                    if ((ace2.FileSystemRights & FileSystemRights.Read) == FileSystemRights.Read)
                     {
-                        if ((int)(ace2.AccessControlType) == (int)(AccessControlType.Allow))
-                            bAccess2 = true;
+                        if (ace2.AccessControlType == AccessControlType.Allow)
+                            readAllowed = true;
                         else if (ace2.AccessControlType == AccessControlType.Deny)
-                            bDeny2 = true;
+                            readDenied = true;
                     }
                 }
-                if (bAccess2 == false || bDeny2 == true)
+                if (readAllowed == false || readDenied == true)
                 {
                     MakeLogEntry(String.Format("{0}", "The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator."), System.Diagnostics.EventLogEntryType.Error);
                     createLogFile("The specified directory " + szPath + "\\ is not accessible for this user. Please contact the system administrator.");

@@ -31,7 +31,7 @@ namespace AutoPrintService
         [DllImport("BlackIceDEVMODE.dll", CharSet = CharSet.Unicode)]
         static extern bool ReleaseBlackIceDEVMODE(IntPtr lDevmode);
         [DllImport("BlackIceDEVMODE.dll", CharSet = CharSet.Unicode)]
-        static extern bool CreateProfile(string printerName, string profileName, string descripton, IntPtr lDevmode);
+        static extern bool CreateProfile(string printerName, string profileName, string description, IntPtr lDevmode);
         [DllImport("BlackIceDEVMODE.dll", CharSet = CharSet.Unicode)]
         static extern bool ApplyProfile(string printerName, string profileName, IntPtr lDevmode);
         [DllImport("BlackIceDEVMODE.dll", CharSet = CharSet.Unicode)]
