@@ -170,7 +170,7 @@ namespace BiPrintEmail
                 printAttachment = true,
                 isMerge = true;
 
-            bool sCreateDirectory = false;
+            bool createDirectory = false;
 
             // sPrinting 1      Print all (body and attach)
             //           2      Print body
@@ -224,7 +224,7 @@ namespace BiPrintEmail
             switch (sCreateDir)
             {
                 case "1":
-                    sCreateDirectory = true;
+                    createDirectory = true;
                     Program.Log("Create separated directory for email body and attachments");
                     break;
                 default:
@@ -239,7 +239,7 @@ namespace BiPrintEmail
 
             // Decided once here, so Initialize, StartPrinting and EndPrinting all go to the same
             // library.
-            bool iIsX64 = Is64Bit();
+            bool isX64 = Is64Bit();
 
             Rebex.Mail.MailMessage m;
 
@@ -256,17 +256,15 @@ namespace BiPrintEmail
                     Program.Log("Error loading email file: " + ex.Message);
                     Program.iErrorID = 133;
                     Program.sErrorMSG = ex.Message;
-                    _flags = 133; // FAIL_READ_EMAIL_FILE
-                    return _flags;
+                    return 133; // FAIL_READ_EMAIL_FILE
                 }
-                if (iIsX64)
+                if (isX64)
                 {
                     Program.Log("Initialize (64-bit)");
                     // On failure the native last-error code is returned as it is.
                     if (!BIAPInitialize_x64())
                     {
-                        _flags = BIAPGetLastError_x64();
-                        return _flags;
+                        return BIAPGetLastError_x64();
                     }
                 }
                 else
@@ -274,8 +272,7 @@ namespace BiPrintEmail
                     Program.Log("Initialize (32-bit)");
                     if (!BIAPInitialize())
                     {
-                        _flags = BIAPGetLastError();
-                        return _flags;
+                        return BIAPGetLastError();
                     }
                 }
                 if (m.IsSigned)
@@ -293,8 +290,7 @@ namespace BiPrintEmail
                         Program.Log("Error decrypting mail");
                         Program.iErrorID = 134;
                         Program.sErrorMSG = "Error encrypte email file";
-                        _flags = 134;
-                        return _flags;
+                        return 134;
                     }
                     Program.Log("Decrypt mail");
                     m.Decrypt();
@@ -380,15 +376,13 @@ namespace BiPrintEmail
             {
                 Program.Log(ex.ToString());
                 Program.SendSTDOMsg(Program.BIAP_ERROR_FILE_PATH_IS_TOO_LONG, ex.Message);
-                _flags = Program.BIAP_ERROR_FILE_PATH_IS_TOO_LONG; // FILE_PATH_TOO_LONG
-                return _flags;
+                return Program.BIAP_ERROR_FILE_PATH_IS_TOO_LONG; // FILE_PATH_TOO_LONG
             }
             catch (Exception ex)
             {
                 Program.Log(ex.ToString());
                 Program.SendSTDOMsg(1, ex.Message);
-                _flags = Program.BIAP_ERROR_UNHANDLED_EXCEPTION;
-                return _flags;
+                return Program.BIAP_ERROR_UNHANDLED_EXCEPTION;
             }
             bool printed = false;
             string outputFileName = string.Empty;
@@ -404,7 +398,7 @@ namespace BiPrintEmail
                 else if (ipMode == "1")
                 {
                     // Save to directory                    
-                    if (sCreateDirectory)
+                    if (createDirectory)
                     {
                         iOutputMode = 6;
                         // The trailing-space trim applies only to the folder part. For sOutputPath
@@ -424,7 +418,7 @@ namespace BiPrintEmail
                 else if (ipMode == "2")
                 {
                     //Save merged (Single File Form Multiple Documents - email body and attachment)
-                    if (sCreateDirectory)
+                    if (createDirectory)
                     {
                         // For "C:\out\mail.pdf", this gives "C:\out\mail\mail.pdf". The folder is
                         // named after the output file.
@@ -444,7 +438,7 @@ namespace BiPrintEmail
                 else if (ipMode == "6")
                 {
                     // disk with TiFF
-                    if (sCreateDirectory)
+                    if (createDirectory)
                     {
                         if (!Directory.Exists(sOutputPath.TrimEnd()))
                         {
@@ -468,7 +462,7 @@ namespace BiPrintEmail
                 {
                     outputFileName = sOutputPath;
                 }
-                if (iIsX64)
+                if (isX64)
                 {
                     Program.Log("Call BIAPStartPrintingEx_x64, Printer: " + sPrinter + ", Input File: " + sOutputFileName + ", Output mode: " + iOutputMode.ToString() + ", Output path: " + outputFileName);
                     // The input is the .mht body saved in the temp folder.
@@ -481,7 +475,7 @@ namespace BiPrintEmail
                 }
                 if (!printed)
                 {
-                    if (iIsX64)
+                    if (isX64)
                     {
                         // The temp-folder prefix is removed from the native message, so only the
                         // file name shows.
@@ -502,7 +496,7 @@ namespace BiPrintEmail
                         return BIAPGetLastError(); // FAIL_PRINT_EMAIL_BODY
                     }
                 }
-                if (iIsX64)
+                if (isX64)
                 {
                     Program.Log("Call EndPrinting (64-bit)");
                     if (!BIAPEndPrinting_x64())
@@ -543,7 +537,7 @@ namespace BiPrintEmail
                         }
                         else if (ipMode == "1")
                         {
-                            if (sCreateDirectory)
+                            if (createDirectory)
                             {
                                 // In merge mode, attachments use the mode with the merge bit and
                                 // the same target name as the body: 1 and 6 become 14, and 2
@@ -566,7 +560,7 @@ namespace BiPrintEmail
                             // The norm is to print email body and all attachments into one merged pdf.
                             // but we have to print attachment files one by one into separate single pdf since IIS doesn't provide
                             // file names to us in the temporary directory.
-                            if (sCreateDirectory)
+                            if (createDirectory)
                             {
                                 iOutputMode = 10;
                                 outputFileName =
@@ -585,7 +579,7 @@ namespace BiPrintEmail
                         }
                         else if (ipMode == "6")
                         {
-                            if (sCreateDirectory)
+                            if (createDirectory)
                             {
                                 iOutputMode = 14;
                                 outputFileName = Path.Combine(sOutputPath.TrimEnd(), sFileNameNoExt);
@@ -625,7 +619,7 @@ namespace BiPrintEmail
                         else if (ipMode == "1")
                         {
                             // Save to dir                    
-                            if (sCreateDirectory)
+                            if (createDirectory)
                             {
                                 outputFileName =
                                 Path.Combine(sOutputPath, sFileNameNoExt.TrimEnd());
@@ -643,7 +637,7 @@ namespace BiPrintEmail
                         else if (ipMode == "2")
                         {
                             //Save all files to merged (Single File Form Multiple Documents - email body and attachment)                    
-                            if (sCreateDirectory)
+                            if (createDirectory)
                             {
                                 // For "C:\out\mail.pdf" and the attachment "report.docx", this
                                 // gives "C:\out\mail\report.pdf". Without a separate folder, it
@@ -666,7 +660,7 @@ namespace BiPrintEmail
                         }
                         else if (ipMode == "6")
                         {
-                            if (sCreateDirectory)
+                            if (createDirectory)
                             {
                                 // disk with tif                    
                                 outputFileName =
@@ -698,7 +692,7 @@ namespace BiPrintEmail
                     }
 
 
-                    if (iIsX64)
+                    if (isX64)
                     {
                         Program.Log("Call BIAPStartPrintingEx_x64, Printer: " + sPrinter + ", Input File: " + sOutputFileName + ", Output mode: " + iOutputMode.ToString() + ", Output path: " + outputFileName);
                         printed = BIAPStartPrintingEx_x64(sPrinter, attachmentName, iOutputMode, outputFileName);
@@ -711,7 +705,7 @@ namespace BiPrintEmail
                     if (!printed)
                     {
 
-                        if (iIsX64)
+                        if (isX64)
                         {
                             string error = "Error " + BIAPGetLastError_x64() + ": " + BIAPGetErrorString_x64(BIAPGetLastError_x64()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(attachmentName);
                             Program.Log("Error printing (64-bit): " + attachmentName + ": " + error);
@@ -728,7 +722,7 @@ namespace BiPrintEmail
                             return BIAPGetLastError(); // FAIL_PRINT_EMAIL_ATTACHMENT
                         }
                     }
-                    if (iIsX64)
+                    if (isX64)
                     {
                         Program.Log("Call EndPrinting (64-bit)");
                         if (!BIAPEndPrinting_x64())

@@ -71,11 +71,11 @@ namespace BiPrintEmail
             try
             {
                 string dir = Path.GetDirectoryName(System.Diagnostics.Process.GetCurrentProcess().MainModule.FileName);
-                dir = Path.Combine(dir, "BiAutoPrint.ini");
+                string iniFile = Path.Combine(dir, "BiAutoPrint.ini");
 
                 // Reads [Debug] LogEnabled from BiAutoPrint.ini next to the executable. A missing
                 // file or key gives 0, which is off, and any non-zero value turns logging on.
-                logEnabled = Convert.ToBoolean(GetPrivateProfileInt("Debug", "LogEnabled", 0, dir));
+                logEnabled = Convert.ToBoolean(GetPrivateProfileInt("Debug", "LogEnabled", 0, iniFile));
                 Log("BiAutoPrint Email helper (BiPrintEmail) " + VERSION_STR);
                 Log("Starting email helper with following parameters: " + args[0] + " - " + args[1] + " - " + args[2] + " - " + args[3] + " - " + args[4] + " - " + args[5]);
 
