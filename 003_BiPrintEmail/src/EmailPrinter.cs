@@ -254,9 +254,9 @@ namespace BiPrintEmail
                 catch (Exception ex)
                 {
                     Program.Log("Error loading email file: " + ex.Message);
-                    Program.iErrorID = 133;
+                    Program.iErrorID = Program.BIAP_ERROR_LOAD_EMAIL_FILE;
                     Program.sErrorMSG = ex.Message;
-                    return 133; // FAIL_READ_EMAIL_FILE
+                    return Program.BIAP_ERROR_LOAD_EMAIL_FILE; // FAIL_READ_EMAIL_FILE
                 }
                 if (isX64)
                 {
@@ -288,9 +288,9 @@ namespace BiPrintEmail
                     if (!m.CanDecrypt)
                     {
                         Program.Log("Error decrypting mail");
-                        Program.iErrorID = 134;
+                        Program.iErrorID = Program.BIAP_ERROR_DECRYPT_EMAIL;
                         Program.sErrorMSG = "Error encrypte email file";
-                        return 134;
+                        return Program.BIAP_ERROR_DECRYPT_EMAIL;
                     }
                     Program.Log("Decrypt mail");
                     m.Decrypt();
@@ -481,7 +481,7 @@ namespace BiPrintEmail
                         // file name shows.
                         string error = "Error " + BIAPGetLastError_x64() + ": " + BIAPGetErrorString_x64(BIAPGetLastError_x64()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(sOutputFileName);
                         Program.Log("Error printing (64-bit): " + sOutputFileName + ": " + error);
-                        Program.iErrorID = 135;
+                        Program.iErrorID = Program.BIAP_ERROR_PRINT_EMAIL_BODY;
                         Program.sErrorMSG = error;
                         // The exit code is the native error, while the status record carries 135
                         // and this message.
@@ -491,7 +491,7 @@ namespace BiPrintEmail
                     {
                         string error = "Error: " + BIAPGetLastError() + ": " + BIAPGetErrorString(BIAPGetLastError()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(sOutputFileName);
                         Program.Log("Error printing (32-bit): " + sOutputFileName + ": " + error);
-                        Program.iErrorID = 135;
+                        Program.iErrorID = Program.BIAP_ERROR_PRINT_EMAIL_BODY;
                         Program.sErrorMSG = error;
                         return BIAPGetLastError(); // FAIL_PRINT_EMAIL_BODY
                     }
@@ -502,7 +502,7 @@ namespace BiPrintEmail
                     if (!BIAPEndPrinting_x64())
                     {
                         string error = "Error " + BIAPGetLastError_x64() + ": " + BIAPGetErrorString_x64(BIAPGetLastError_x64()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(sOutputFileName);
-                        Program.iErrorID = 136;
+                        Program.iErrorID = Program.BIAP_ERROR_END_PRINT_EMAIL_BODY;
                         Program.sErrorMSG = error;
                         Program.Log("Error EndPrinting (64-bit): " + error);
                         return BIAPGetLastError_x64(); // FAIL_END_PRINT_EMAIL_BODY
@@ -514,7 +514,7 @@ namespace BiPrintEmail
                     if (!BIAPEndPrinting())
                     {
                         string error = "Error " + BIAPGetLastError() + ": " + BIAPGetErrorString(BIAPGetLastError()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(sOutputFileName);
-                        Program.iErrorID = 136;
+                        Program.iErrorID = Program.BIAP_ERROR_END_PRINT_EMAIL_BODY;
                         Program.sErrorMSG = error;
                         Program.Log("Error EndPrinting (32-bit): " + error);
                         return BIAPGetLastError(); // FAIL_END_PRINT_EMAIL_BODY
@@ -709,7 +709,7 @@ namespace BiPrintEmail
                         {
                             string error = "Error " + BIAPGetLastError_x64() + ": " + BIAPGetErrorString_x64(BIAPGetLastError_x64()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(attachmentName);
                             Program.Log("Error printing (64-bit): " + attachmentName + ": " + error);
-                            Program.iErrorID = 137;
+                            Program.iErrorID = Program.BIAP_ERROR_PRINT_EMAIL_ATTACHMENT;
                             Program.sErrorMSG = error;
                             return BIAPGetLastError_x64(); // FAIL_PRINT_EMAIL_ATTACHMENT
                         }
@@ -717,7 +717,7 @@ namespace BiPrintEmail
                         {
                             string error = "Error " + BIAPGetLastError() + ": " + BIAPGetErrorString(BIAPGetLastError()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(attachmentName);
                             Program.Log("Error printing (32-bit): " + attachmentName + ": " + error);
-                            Program.iErrorID = 137;
+                            Program.iErrorID = Program.BIAP_ERROR_PRINT_EMAIL_ATTACHMENT;
                             Program.sErrorMSG = error;
                             return BIAPGetLastError(); // FAIL_PRINT_EMAIL_ATTACHMENT
                         }
@@ -728,7 +728,7 @@ namespace BiPrintEmail
                         if (!BIAPEndPrinting_x64())
                         {
                             string error = "Error " + BIAPGetLastError_x64() + ": " + BIAPGetErrorString_x64(BIAPGetLastError_x64()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(attachmentName);
-                            Program.iErrorID = 138;
+                            Program.iErrorID = Program.BIAP_ERROR_END_PRINT_EMAIL_ATTACHMENT;
                             Program.sErrorMSG = error;
                             Program.Log("Error EndPrinting (64-bit): " + error);
                             return BIAPGetLastError_x64(); // FAIL_END_PRINT_EMAIL_ATTACHMENT
@@ -740,7 +740,7 @@ namespace BiPrintEmail
                         if (!BIAPEndPrinting())
                         {
                             string error = "Error " + BIAPGetLastError() + ": " + BIAPGetErrorString(BIAPGetLastError()).Replace(sTempDir + "\\", "") + "; " + Path.GetFileName(attachmentName);
-                            Program.iErrorID = 138;
+                            Program.iErrorID = Program.BIAP_ERROR_END_PRINT_EMAIL_ATTACHMENT;
                             Program.sErrorMSG = error;
                             Program.Log("Error EndPrinting (32-bit): " + error);
                             return BIAPGetLastError(); // FAIL_END_PRINT_EMAIL_ATTACHMENT
