@@ -14,8 +14,7 @@ Imports System.Drawing.Printing
 Public Class Form1
 
     ''' <summary>
-    ''' The first log line of CheckStartCondition repeats this text as a literal, so the two must
-    ''' change together.
+    ''' Shown by the About box and written as the first log line of CheckStartCondition.
     ''' </summary>
     Public Const VERSION_STR As String = "14.8.2.376"
     Public Const COPYYEAR As String = "2017"
@@ -1001,8 +1000,8 @@ Public Class Form1
 
 
             ' The first write also creates the log file. Any write failure stops the run from
-            ' starting. This literal repeats VERSION_STR.
-            If Not createLogFile("Auto-print VB.NET Sample 14.8.2.376") Then
+            ' starting.
+            If Not createLogFile("Auto-print VB.NET Sample " & VERSION_STR) Then
                 Return False
             End If
 
