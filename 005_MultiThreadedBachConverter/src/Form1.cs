@@ -99,11 +99,11 @@ namespace Multi_Threaded_Bach_Converter
                 //Initialize Auto-print library.
                 if (BIAPInitialize() == false)
                 {
-                    string resultError1;
-                    resultError1 = BIAPGetLastError().ToString()
+                    string resultError;
+                    resultError = BIAPGetLastError().ToString()
                     + ": " + BIAPGetErrorString(BIAPGetLastError());
 
-                    MessageBox.Show("Error initializing: " + resultError1, "Multi-Threaded Converter C# Sample", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                    MessageBox.Show("Error initializing: " + resultError, "Multi-Threaded Converter C# Sample", MessageBoxButtons.OK, MessageBoxIcon.Error);
                     // Clearing initializeOk makes Form1_FormClosing skip saving.
                     initializeOk = false;
                     this.Close();
@@ -134,12 +134,12 @@ namespace Multi_Threaded_Bach_Converter
                     m_szIniFile = Application.StartupPath + "\\Multi-Threaded Converter C# Sample.ini";
                 }
 
-                StringBuilder retstr00 = new StringBuilder(PRINTERBUFFER);
+                StringBuilder logFileValue = new StringBuilder(PRINTERBUFFER);
                 GetPrivateProfileString("Multi-Threaded Converter", "logfile", 
-                    "%USERPROFILE%\\Documents\\Multi-Threaded Converter C# Sample.txt", retstr00, PRINTERBUFFER, m_szIniFile);
-                if (retstr00.Length > 0)
+                    "%USERPROFILE%\\Documents\\Multi-Threaded Converter C# Sample.txt", logFileValue, PRINTERBUFFER, m_szIniFile);
+                if (logFileValue.Length > 0)
                 {
-                    log_File_TextBox.Text = retstr00.ToString();
+                    log_File_TextBox.Text = logFileValue.ToString();
                 }
                 else
                 {
@@ -147,14 +147,14 @@ namespace Multi_Threaded_Bach_Converter
                 }
 
                 //Default printer
-                StringBuilder retstr = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 1", "Printer Name", "", retstr, PRINTERBUFFER, m_szIniFile);
+                StringBuilder printerName1 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 1", "Printer Name", "", printerName1, PRINTERBUFFER, m_szIniFile);
                 // A stored printer is used only if the library reports it as supported; otherwise
                 // the library's default printer is taken. If that is empty too, the error is shown
                 // and loading stops before the remaining rows are added.
-                if (retstr.Length > 0 && CheckPrinter(retstr.ToString()) == true)
+                if (printerName1.Length > 0 && CheckPrinter(printerName1.ToString()) == true)
                 {
-                    m_szActualPrn = retstr.ToString();
+                    m_szActualPrn = printerName1.ToString();
                 }
                 else
                 {
@@ -172,55 +172,55 @@ namespace Multi_Threaded_Bach_Converter
                     }
                 }
                 
-                StringBuilder retstr1 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 1", "Input Directory", "Not Selected", retstr1, PRINTERBUFFER, m_szIniFile);
-                if (retstr1.Length > 0)
+                StringBuilder inputDir1 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 1", "Input Directory", "Not Selected", inputDir1, PRINTERBUFFER, m_szIniFile);
+                if (inputDir1.Length > 0)
                 {
-                    szInputDir = retstr1.ToString();
+                    szInputDir = inputDir1.ToString();
                 }
                 else
                 {
                     szInputDir = "Not Selected";
                 }
 
-                StringBuilder retstr2 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 1", "Converted Directory", "Not Selected", retstr2, PRINTERBUFFER, m_szIniFile);
-                if (retstr2.Length > 0)
+                StringBuilder convertedDir1 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 1", "Converted Directory", "Not Selected", convertedDir1, PRINTERBUFFER, m_szIniFile);
+                if (convertedDir1.Length > 0)
                 {
-                    szOutPutDir = retstr2.ToString();
+                    szOutPutDir = convertedDir1.ToString();
                 }
                 else
                 {
                     szOutPutDir = "Not Selected";
                 }
 
-                StringBuilder retstr3 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 1", "Processed Directory", "Not Selected", retstr3, PRINTERBUFFER, m_szIniFile);
-                if (retstr3.Length > 0)
+                StringBuilder processedDir1 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 1", "Processed Directory", "Not Selected", processedDir1, PRINTERBUFFER, m_szIniFile);
+                if (processedDir1.Length > 0)
                 {
-                    szProcDir = retstr3.ToString();
+                    szProcDir = processedDir1.ToString();
                 }
                 else
                 {
                     szProcDir = "Not Selected";
                 }
 
-                StringBuilder retstr4 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 1", "Failed Directory", "Not Selected", retstr4, PRINTERBUFFER, m_szIniFile);
-                if (retstr4.Length > 0)
+                StringBuilder failedDir1 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 1", "Failed Directory", "Not Selected", failedDir1, PRINTERBUFFER, m_szIniFile);
+                if (failedDir1.Length > 0)
                 {
-                    szFailedDir = retstr4.ToString();
+                    szFailedDir = failedDir1.ToString();
                 }
                 else
                 {
                     szFailedDir = "Not Selected";
                 }
 
-                StringBuilder retstr5 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 1", "Profile", "Use current printer settings", retstr5, PRINTERBUFFER, m_szIniFile);
-                if (retstr5.Length > 0)
+                StringBuilder profile1 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 1", "Profile", "Use current printer settings", profile1, PRINTERBUFFER, m_szIniFile);
+                if (profile1.Length > 0)
                 {
-                    szProfileName = retstr5.ToString();
+                    szProfileName = profile1.ToString();
                 }
                 else
                 {
@@ -232,11 +232,11 @@ namespace Multi_Threaded_Bach_Converter
                 // 1 and 2 are filled from ini sections 1, 2 and 3.
                 listThread.Rows.Add(0, szInputDir, szOutPutDir, szFailedDir, szProcDir, m_szActualPrn, szProfileName, 0, 0, "Stopped", "Setting");
      
-                StringBuilder retstr6 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 2", "Printer Name", "", retstr6, PRINTERBUFFER, m_szIniFile);
-                if (retstr6.Length > 0 && CheckPrinter(retstr6.ToString()) == true)
+                StringBuilder printerName2 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 2", "Printer Name", "", printerName2, PRINTERBUFFER, m_szIniFile);
+                if (printerName2.Length > 0 && CheckPrinter(printerName2.ToString()) == true)
                 {
-                    m_szActualPrn = retstr6.ToString();
+                    m_szActualPrn = printerName2.ToString();
                 }
                 else
                 {
@@ -251,49 +251,49 @@ namespace Multi_Threaded_Bach_Converter
                         return;
                     }
                 }
-                StringBuilder retstr7 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 2", "Input Directory", "Not Selected", retstr7, PRINTERBUFFER, m_szIniFile);
+                StringBuilder inputDir2 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 2", "Input Directory", "Not Selected", inputDir2, PRINTERBUFFER, m_szIniFile);
                 // With no else branch, an empty stored value keeps what the previous row loaded.
-                if (retstr7.Length > 0)
+                if (inputDir2.Length > 0)
                 {
-                    szInputDir = retstr7.ToString();
+                    szInputDir = inputDir2.ToString();
                 }
 
-                StringBuilder retstr8 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 2", "Converted Directory", "Not Selected", retstr8, PRINTERBUFFER, m_szIniFile);
-                if (retstr8.Length > 0)
+                StringBuilder convertedDir2 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 2", "Converted Directory", "Not Selected", convertedDir2, PRINTERBUFFER, m_szIniFile);
+                if (convertedDir2.Length > 0)
                 {
-                    szOutPutDir = retstr8.ToString();
+                    szOutPutDir = convertedDir2.ToString();
                 }
 
-                StringBuilder retstr9 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 2", "Processed Directory", "Not Selected", retstr9, PRINTERBUFFER, m_szIniFile);
-                if (retstr9.Length > 0)
+                StringBuilder processedDir2 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 2", "Processed Directory", "Not Selected", processedDir2, PRINTERBUFFER, m_szIniFile);
+                if (processedDir2.Length > 0)
                 {
-                    szProcDir = retstr9.ToString();
+                    szProcDir = processedDir2.ToString();
                 }
 
-                StringBuilder retstr10 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 2", "Failed Directory", "Not Selected", retstr10, PRINTERBUFFER, m_szIniFile);
-                if (retstr10.Length > 0)
+                StringBuilder failedDir2 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 2", "Failed Directory", "Not Selected", failedDir2, PRINTERBUFFER, m_szIniFile);
+                if (failedDir2.Length > 0)
                 {
-                    szFailedDir = retstr10.ToString();
+                    szFailedDir = failedDir2.ToString();
                 }
 
-                StringBuilder retstr11 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 2", "Profile", "Use current printer settings", retstr11, PRINTERBUFFER, m_szIniFile);
-                if (retstr11.Length > 0)
+                StringBuilder profile2 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 2", "Profile", "Use current printer settings", profile2, PRINTERBUFFER, m_szIniFile);
+                if (profile2.Length > 0)
                 {
-                    szProfileName = retstr11.ToString();
+                    szProfileName = profile2.ToString();
                 }
 
                 listThread.Rows.Add(1, szInputDir, szOutPutDir, szFailedDir, szProcDir, m_szActualPrn, szProfileName, 0, 0, "Stopped", "Setting");
 
-                StringBuilder retstr12 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 3", "Printer Name", "", retstr12, PRINTERBUFFER, m_szIniFile);
-                if (retstr12.Length > 0 && CheckPrinter(retstr12.ToString()) == true)
+                StringBuilder printerName3 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 3", "Printer Name", "", printerName3, PRINTERBUFFER, m_szIniFile);
+                if (printerName3.Length > 0 && CheckPrinter(printerName3.ToString()) == true)
                 {
-                    m_szActualPrn = retstr12.ToString();
+                    m_szActualPrn = printerName3.ToString();
                 }
                 else
                 {
@@ -308,39 +308,39 @@ namespace Multi_Threaded_Bach_Converter
                         return;
                     }
                 }
-                StringBuilder retstr13 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 3", "Input Directory", "Not Selected", retstr13, PRINTERBUFFER, m_szIniFile);
-                if (retstr13.Length > 0)
+                StringBuilder inputDir3 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 3", "Input Directory", "Not Selected", inputDir3, PRINTERBUFFER, m_szIniFile);
+                if (inputDir3.Length > 0)
                 {
-                    szInputDir = retstr13.ToString();
+                    szInputDir = inputDir3.ToString();
                 }
 
-                StringBuilder retstr14 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 3", "Converted Directory", "Not Selected", retstr14, PRINTERBUFFER, m_szIniFile);
-                if (retstr14.Length > 0)
+                StringBuilder convertedDir3 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 3", "Converted Directory", "Not Selected", convertedDir3, PRINTERBUFFER, m_szIniFile);
+                if (convertedDir3.Length > 0)
                 {
-                    szOutPutDir = retstr14.ToString();
+                    szOutPutDir = convertedDir3.ToString();
                 }
 
-                StringBuilder retstr15 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 3", "Processed Directory", "Not Selected", retstr15, PRINTERBUFFER, m_szIniFile);
-                if (retstr15.Length > 0)
+                StringBuilder processedDir3 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 3", "Processed Directory", "Not Selected", processedDir3, PRINTERBUFFER, m_szIniFile);
+                if (processedDir3.Length > 0)
                 {
-                    szProcDir = retstr15.ToString();
+                    szProcDir = processedDir3.ToString();
                 }
 
-                StringBuilder retstr16 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 3", "Failed Directory", "Not Selected", retstr16, PRINTERBUFFER, m_szIniFile);
-                if (retstr16.Length > 0)
+                StringBuilder failedDir3 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 3", "Failed Directory", "Not Selected", failedDir3, PRINTERBUFFER, m_szIniFile);
+                if (failedDir3.Length > 0)
                 {
-                    szFailedDir = retstr16.ToString();
+                    szFailedDir = failedDir3.ToString();
                 }
 
-                StringBuilder retstr17 = new StringBuilder(PRINTERBUFFER);
-                GetPrivateProfileString("Printer Settings 3", "Profile", "Use current printer settings", retstr17, PRINTERBUFFER, m_szIniFile);
-                if (retstr17.Length > 0)
+                StringBuilder profile3 = new StringBuilder(PRINTERBUFFER);
+                GetPrivateProfileString("Printer Settings 3", "Profile", "Use current printer settings", profile3, PRINTERBUFFER, m_szIniFile);
+                if (profile3.Length > 0)
                 {
-                    szProfileName = retstr17.ToString();
+                    szProfileName = profile3.ToString();
                 }
 
                 listThread.Rows.Add(2, szInputDir, szOutPutDir, szFailedDir, szProcDir, m_szActualPrn, szProfileName, 0, 0, "Stopped", "Setting");
