@@ -410,12 +410,12 @@ namespace AutoPrintService
             //Read Log File location from Auto Print Service C# Sample.ini
             try
             {
-                StringBuilder temp = new StringBuilder(256);
+                StringBuilder logFilePath = new StringBuilder(256);
 
                 // A missing key yields an empty string because the default is "". Values longer
                 // than 255 characters are cut off by the 256-character buffer.
-                GetPrivateProfileString("AutoPrint Service", "logfile", "", temp, 256, configFile);
-                logFile = temp.ToString();
+                GetPrivateProfileString("AutoPrint Service", "logfile", "", logFilePath, 256, configFile);
+                logFile = logFilePath.ToString();
                 var fName = Path.GetFileName(logFile);
                 var ext = Path.GetExtension(logFile);
 
@@ -488,12 +488,12 @@ namespace AutoPrintService
 
             //Check if printer exists + is Black Ice Printer
 
-            StringBuilder temp1 = new StringBuilder(256);
+            StringBuilder printerNameBuilder = new StringBuilder(256);
 
             // The printer name is read before the converted directory, because the fallback in
             // GetOutPutDirectoryFromPrinter needs it.
-            GetPrivateProfileString("Printer Settings", "Printer Name", "", temp1, 256, configFile);
-            printer = temp1.ToString();
+            GetPrivateProfileString("Printer Settings", "Printer Name", "", printerNameBuilder, 256, configFile);
+            printer = printerNameBuilder.ToString();
 
             
 
@@ -535,10 +535,10 @@ namespace AutoPrintService
                 createLogFile("Using printer driver: " + printer + "");
             }
 
-            StringBuilder temp2 = new StringBuilder(256);
+            StringBuilder monDirectory = new StringBuilder(256);
 
-            GetPrivateProfileString("AutoPrint Service", "Monitored Directory", "", temp2, 256, configFile);
-            monDir = temp2.ToString();
+            GetPrivateProfileString("AutoPrint Service", "Monitored Directory", "", monDirectory, 256, configFile);
+            monDir = monDirectory.ToString();
 
             if (monDir.Length < 1)
             {
@@ -572,10 +572,10 @@ namespace AutoPrintService
             }
 
             //Getting the Processed Directory and checking if it is present and accessible
-            StringBuilder temp3 = new StringBuilder(256);
+            StringBuilder procDirectory = new StringBuilder(256);
 
-            GetPrivateProfileString("AutoPrint Service", "Processed Directory", "", temp3, 256, configFile);
-            procDir = temp3.ToString();
+            GetPrivateProfileString("AutoPrint Service", "Processed Directory", "", procDirectory, 256, configFile);
+            procDir = procDirectory.ToString();
 
             if (procDir.Length < 1)
             {
@@ -608,10 +608,10 @@ namespace AutoPrintService
             }
 
             //Getting the Failed Directory and checking if it is present and accessible
-            StringBuilder temp4 = new StringBuilder(256);
+            StringBuilder failedDirectory = new StringBuilder(256);
 
-            GetPrivateProfileString("AutoPrint Service", "Failed Directory", "", temp4, 256, configFile);
-            failedDir = temp4.ToString();
+            GetPrivateProfileString("AutoPrint Service", "Failed Directory", "", failedDirectory, 256, configFile);
+            failedDir = failedDirectory.ToString();
 
             if (failedDir.Length < 1)
             {
@@ -645,10 +645,10 @@ namespace AutoPrintService
             //Getting the Converted Directory (if it is specified)
             //and checking if it is present and accessible
 
-            StringBuilder temp5 = new StringBuilder(256);
+            StringBuilder convertedDirectory = new StringBuilder(256);
 
-            GetPrivateProfileString("AutoPrint Service", "Converted Directory", "", temp5, 256, configFile);
-            convDir = temp5.ToString();
+            GetPrivateProfileString("AutoPrint Service", "Converted Directory", "", convertedDirectory, 256, configFile);
+            convDir = convertedDirectory.ToString();
 
             //If it is not specified then the Black Ice Printer driver's output directory is used
             if (convDir.Length < 1)
@@ -686,10 +686,10 @@ namespace AutoPrintService
             }
 
             //Check if we have to apply a Profile Name or we just use the printer driver's current settings
-            StringBuilder temp6 = new StringBuilder(256);
+            StringBuilder profileValue = new StringBuilder(256);
 
-            GetPrivateProfileString("AutoPrint Service", "Profile", "", temp6, 256, configFile);
-            profileName = temp6.ToString();
+            GetPrivateProfileString("AutoPrint Service", "Profile", "", profileValue, 256, configFile);
+            profileName = profileValue.ToString();
 
             //If no profile name is specified then print using the printer driver's current settings
             if (profileName.Length < 1)
@@ -714,12 +714,12 @@ namespace AutoPrintService
             }
 
             //Check if we have a Startup Delay specified in the Auto Print Service C# Sample.ini file
-            StringBuilder temp7 = new StringBuilder(256);
+            StringBuilder startupDelayValue = new StringBuilder(256);
 
-            GetPrivateProfileString("AutoPrint Service", "Startup Delay", "", temp7, 256, configFile);
+            GetPrivateProfileString("AutoPrint Service", "Startup Delay", "", startupDelayValue, 256, configFile);
             // The value is in whole seconds. A missing or non-numeric value gives 1, and zero or a
             // negative value gives no wait.
-            if (int.TryParse(temp7.ToString(), out int n))
+            if (int.TryParse(startupDelayValue.ToString(), out int n))
             {
                 startupDelay = n;
             }
