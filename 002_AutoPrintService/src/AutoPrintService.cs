@@ -285,7 +285,7 @@ namespace AutoPrintService
                         createLogFile("Started printing.");
 
                         // The pending paths move into filePath and the queue is cleared under one
-                        // lock, the one OnChanged holds while it reads both lists. Files that
+                        // lock, the one OnChanged holds while it reads the queue. Files that
                         // arrive while this batch prints are queued for the next batch and are
                         // not lost.
                         lock (tempFileList)
@@ -341,9 +341,9 @@ namespace AutoPrintService
 
                 lock (tempFileList)
                 {
-                    // A path is skipped when it is already queued or in the batch being
-                    // printed. Only the membership test is done under the lock.
-                    add = (!ContainsLoop(tempFileList, e.FullPath) && (!ContainsLoop(filePath, e.FullPath)));
+                    // A path is skipped when it is already queued. Only the membership test is
+                    // done under the lock.
+                    add = !ContainsLoop(tempFileList, e.FullPath);
                 }
             
                 // The lock is released before this wait, so a slow copy does not block the

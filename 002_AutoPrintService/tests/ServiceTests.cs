@@ -31,6 +31,10 @@ namespace AutoPrintService.Tests
                 Assert.Contains("Printing was started, " + Path.Combine(service.Folder("Monitored"), "second.txt"), service.Log);
                 Assert.Contains("Printing was successful. Output file: ", service.Log);
 
+                // A name dropped again once its first copy is processed is printed under a numbered name.
+                service.Drop("second.txt");
+                service.WaitFor(() => File.Exists(Path.Combine(service.Folder("Processed"), "second(1).txt")));
+
                 service.Stop();
                 Assert.True(service.Exited(20));
                 Assert.EndsWith("Auto-print Service C# Sample stopped\n", service.Log);
